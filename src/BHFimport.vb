@@ -126,7 +126,7 @@ Public Class BHFimport
             Dim daHCTCPCodeCodes As SqlDataAdapter
             Dim cnHCTCP As SqlConnection
             Dim xConDBIToothEDI As String = "DATABASESERVER"
-            Dim xConstr As String = "Data Source=DATABASESERVER;Initial Catalog=IToothEDI;Integrated Security=True"
+            Dim xConstr As String = My.Settings.IToothEDI
             If My.Computer.Name.ToString = "TELDERIXSERVER" Then
                 xConDBIToothEDI = "TelderixServer"
                 xConstr = xConstr.Replace("DATABASESERVER", "TelderixServer")
@@ -175,7 +175,7 @@ Public Class BHFimport
         Dim daMapping As SqlDataAdapter
         Dim cn As SqlConnection
         Dim xConDbI As String = "DATABASESERVER"
-        Dim xCon As String = "Data Source=DATABASESERVER;Initial Catalog=db_iTooth_Prod;Integrated Security=True"
+        Dim xCon As String = My.Settings.db_iTooth_Prod
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             xConDbI = "TelderixServer"
             xCon = xCon.Replace("DATABASESERVER", "TelderixServer")
@@ -306,7 +306,7 @@ Public Class BHFimport
         Dim daAddress As SqlDataAdapter
         Dim cnBHF As SqlConnection
         Dim xConDbI As String = "DATABASESERVER"
-        Dim xCon As String = "Data Source=DATABASESERVER;Initial Catalog=db_iTooth_Prod;Integrated Security=True"
+        Dim xCon As String = My.Settings.db_iTooth_Prod
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             xConDbI = "TelderixServer"
             xCon = xCon.Replace("DATABASESERVER", "TelderixServer")
@@ -462,7 +462,7 @@ Public Class BHFimport
     End Function
     Public Shared Sub UploadDBwithBHF(ByVal xFile As String, ByVal xBHFType As String)
         Dim xConDbI As String = "DATABASESERVER"
-        Dim xCon As String = "Data Source=DATABASESERVER;Initial Catalog=db_iTooth_Prod;Integrated Security=True"
+        Dim xCon As String = My.Settings.db_iTooth_Prod
         If My.Computer.Name.ToString = "TELDERIXSERVER" Then
             xConDbI = "TelderixServer"
             xCon = xCon.Replace("DATABASESERVER", "TelderixServer")

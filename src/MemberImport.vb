@@ -252,8 +252,8 @@ Public Class MemberImport
             End With
             Dim xMailClient As New System.Net.Mail.SmtpClient
             xMailClient.UseDefaultCredentials = True
-            xMailClient.Host = "smtp.saix.net"
-            xMailClient.Port = 25
+            xMailClient.Host = My.Settings.SmtpHost
+            xMailClient.Port = My.Settings.SmtpPort
             xMailClient.Send(xMailMessage)
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -322,7 +322,7 @@ Public Class MemberImport
         Try
             Dim xConString As String = "DATABASESERVER"
             Dim da As SqlDataAdapter
-            Dim xConnect As String = "Data Source=DATABASESERVER;Initial Catalog=IToothEDI;Integrated Security=True"
+            Dim xConnect As String = My.Settings.IToothEDI
             ' This match is case-sensitive, unlike the upper-cased host checks in the mail code.
             If My.Computer.Name.ToString = "TELDERIXSERVER" Then
                 xConString = "TelderixServer"
@@ -1280,7 +1280,7 @@ Public Class MemberImport
 
 
                 ' Any non-zero day difference from the stored birth date counts as a change.
-                Dim xDiff As Integer = DateDiff(DateInterval.Day, xPresRow.Item(7), xNew)
+                Dim xDiff As Integer = DateDiff(DateInterval.Day, CDate(xPresRow.Item(7)), CDate(xNew))
                 Dim xInitials As String = Trim(xDevRow.Item(8).ToString.ToUpper & " " & xDevRow.Item(9).ToString.ToUpper)
                 If xInitials.Length > 32 Then
                     xInitials = Trim(xDevRow.Item(8).ToString.ToUpper)

@@ -108,7 +108,7 @@ Public Class iTooth_Identity
             hashBytes = hash.ComputeHash(plainBytes)
             Dim hashedString As String = ""
             hashedString = Convert.ToBase64String(hashBytes)
-            hashedString = HashSHA1(password)
+            hashedString = Security.HashSHA1(password)
             Return hashedString = hashText
         Catch e As Exception
             Return ""
