@@ -251,7 +251,7 @@ Public Class MemberImport
                 .Body = xMsg
             End With
             Dim xMailClient As New System.Net.Mail.SmtpClient
-            xMailClient.UseDefaultCredentials = True
+            xMailClient.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials
             xMailClient.Host = My.Settings.SmtpHost
             xMailClient.Port = My.Settings.SmtpPort
             xMailClient.Send(xMailMessage)

@@ -1,0 +1,33 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' Closes every dialog that the code under test opens (MsgBox) and keeps its text, so that no
+''' test waits on a person.
+''' </summary>
+Public Module DialogCloser
+    Public ReadOnly Seen As New List(Of String)
+    Private xStarted As Boolean
+
+    Public Sub Watch()
+        If xStarted Then Return
+        xStarted = True
+        Dim xThread As New Threading.Thread(
+            Sub()
+                Do
+                    Threading.Thread.Sleep(100)
+                    Try
+                        For Each xForm As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                            Dim xField = xForm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                            SyncLock Seen
+                                Seen.Add(If(xField Is Nothing, xForm.Text, CStr(xField.GetValue(xForm))))
+                            End SyncLock
+                            xForm.BeginInvoke(New MethodInvoker(AddressOf xForm.Close))
+                        Next
+                    Catch ex As Exception
+                    End Try
+                Loop
+            End Sub)
+        xThread.IsBackground = True
+        xThread.Start()
+    End Sub
+End Module
