@@ -1,4 +1,6 @@
+Imports System.Data.SqlClient
 Imports SmtpStandIn
+Imports SqlStandIn
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -9,6 +11,40 @@ Imports SmtpStandIn
 Public Module StandIns
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "iToothTests-" & Guid.NewGuid().ToString("N"))
     Private xSmtp As SmtpServer
+    Private xSql As TdsServer
+    Public Const Claims As String = "Data Source=127.0.0.1,14330;Initial Catalog=db_iTooth_Prod;User ID=sa;Password=standin"
+    Public Const Edi As String = "Data Source=127.0.0.1,14330;Initial Catalog=IToothEDI;User ID=sa;Password=standin"
+
+    ''' <summary>The SQL Server stand-in, with both databases made from the shipped scripts.</summary>
+    Public Sub StartDatabase()
+        MailFolder()
+        If xSql IsNot Nothing Then Return
+        Dim xScripts As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src", "Database"))
+        xSql = New TdsServer(14330, Path.Combine(Root, "data"))
+        xSql.Engine.RunScript("IToothEDI", Path.Combine(xScripts, "IToothEDI.sql"))
+        xSql.Engine.RunScript("db_iTooth_Prod", Path.Combine(xScripts, "db_iTooth_Prod.sql"))
+        xSql.Start()
+    End Sub
+
+    ''' <summary>Runs a statement with values bound to @p0, @p1, ... and returns the rows it affected.</summary>
+    Public Function Sql(ByVal xCon As String, ByVal xText As String, ByVal ParamArray xValues() As Object) As Integer
+        StartDatabase()
+        Using c As New SqlConnection(xCon), xCmd As New SqlCommand(xText, c)
+            For i As Integer = 0 To xValues.Length - 1
+                xCmd.Parameters.AddWithValue("@p" & i, xValues(i))
+            Next
+            c.Open()
+            Return xCmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    Public Function Query(ByVal xCon As String, ByVal xText As String) As DataTable
+        Dim xTable As New DataTable
+        Using da As New SqlDataAdapter(xText, xCon)
+            da.Fill(xTable)
+        End Using
+        Return xTable
+    End Function
 
     Public Function MailFolder() As String
         DialogCloser.Watch()
