@@ -8,6 +8,7 @@ Public Class SqlEngine
         "yyyy-M-d H:m:s.FFFFFFF", "yyyy-M-d H:m:s", "yyyy-M-d H:m", "yyyy-M-d", "yyyy-M-dTH:m:s.FFFFFFF", "yyyy-M-d H:m:sZ",
         "M/d/yyyy", "M/d/yyyy H:m:s", "M/d/yyyy h:m:s tt", "yyyyMMdd", "d-MMM-yy", "d-MMM-yyyy"}
     Private ReadOnly xFolder As String
+    Private ReadOnly xConnections As New Dictionary(Of String, SqliteConnection)
 
     Shared Sub New()
         SqliteFunction.RegisterFunction(GetType(IsNumericFunction))
@@ -21,25 +22,26 @@ Public Class SqlEngine
         Directory.CreateDirectory(xFolder)
     End Sub
 
+    ''' <summary>The one SQLite connection of a database, shared by every client: statements run one
+    ''' at a time under Lock, so no client waits on another's SQLite locks.</summary>
     Public Function Open(ByVal xDatabase As String) As SqliteConnection
-        Dim c As New SqliteConnection("Data Source=" & Path.Combine(xFolder, xDatabase & ".db") & ";Version=3")
-        c.Open()
-        Using xCmd As New SqliteCommand("PRAGMA journal_mode=WAL; PRAGMA busy_timeout=10000", c)
-            xCmd.ExecuteNonQuery()
-        End Using
-        Return c
+        SyncLock Lock
+            Dim c As SqliteConnection = Nothing
+            If Not xConnections.TryGetValue(xDatabase.ToLowerInvariant(), c) Then
+                c = New SqliteConnection("Data Source=" & Path.Combine(xFolder, xDatabase & ".db") & ";Version=3")
+                c.Open()
+                xConnections(xDatabase.ToLowerInvariant()) = c
+            End If
+            Return c
+        End SyncLock
     End Function
 
     ''' <summary>Runs a T-SQL script against a database, batch by batch (GO lines), as sqlcmd -i does.</summary>
     Public Sub RunScript(ByVal xDatabase As String, ByVal xScript As String)
         Dim s As New Session With {.Connection = Open(xDatabase)}
-        Try
-            For Each xBatch In Regex.Split(File.ReadAllText(xScript), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-                If xBatch.Trim() <> "" Then Execute(s, xBatch, New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase), New TdsWriter(), &HFD)
-            Next
-        Finally
-            s.Connection.Dispose()
-        End Try
+        For Each xBatch In Regex.Split(File.ReadAllText(xScript), "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+            If xBatch.Trim() <> "" Then Execute(s, xBatch, New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase), New TdsWriter(), &HFD)
+        Next
     End Sub
 
     ''' <summary>Runs each statement of a batch and writes its result and DONE token.</summary>

@@ -61,8 +61,8 @@ Public Class TdsServer
             End Using
         Catch ex As IOException
         Catch ex As SocketException
-        Finally
-            If xSession.Connection IsNot Nothing Then xSession.Connection.Dispose()
+        Catch ex As Exception
+            Console.Error.WriteLine("SQL Server stand-in: " & ex.ToString())
         End Try
     End Sub
 
@@ -95,7 +95,6 @@ Public Class TdsServer
 
     ''' <summary>Sends a tabular result (type 4), split into packets.</summary>
     Private Shared Sub SendMessage(ByVal s As Stream, ByVal xPayload As Byte())
-        If Environment.GetEnvironmentVariable("TDSDUMP") <> "" Then Console.Error.WriteLine(BitConverter.ToString(xPayload))
         Dim xOffset As Integer = 0
         Dim xId As Byte = 1
         Do
