@@ -84,9 +84,9 @@ Public Class DatabaseJobsTests
 
     <Fact>
     Public Sub GetMailParameters_ReadsTheSendersRow()
-        Sql(Edi, "Insert into tblMailSettings (tServer, tSender, tUser, tPassword) Values ('mail.example', 'ServerMail', 'mailer', 'pw')")
-        Dim xParams As ArrayList = Mailer.GetMailParameters("ServerMail", Edi)
-        Assert.Equal({"mail.example", "ServerMail", "mailer", "pw"}, xParams.Cast(Of Object).Select(Function(x) x.ToString()).ToArray())
+        Sql(Edi, "Insert into tblMailSettings (tServer, tSender, tUser, tPassword) Values ('mail.example', 'HBDTelkom', 'mailer', 'pw')")
+        Dim xParams As ArrayList = Mailer.GetMailParameters("HBDTelkom", Edi)
+        Assert.Equal({"mail.example", "HBDTelkom", "mailer", "pw"}, xParams.Cast(Of Object).Select(Function(x) x.ToString()).ToArray())
         Assert.Empty(Mailer.GetMailParameters("Unknown", Edi))
     End Sub
 End Class

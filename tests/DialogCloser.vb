@@ -8,6 +8,16 @@ Public Module DialogCloser
     Public ReadOnly Seen As New List(Of String)
     Private xStarted As Boolean
 
+    ''' <summary>The texts of the dialogs closed since the last call.</summary>
+    Public Function Closed() As String()
+        Threading.Thread.Sleep(300)
+        SyncLock Seen
+            Dim xTexts As String() = Seen.ToArray()
+            Seen.Clear()
+            Return xTexts
+        End SyncLock
+    End Function
+
     Public Sub Watch()
         If xStarted Then Return
         xStarted = True

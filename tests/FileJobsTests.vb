@@ -53,8 +53,10 @@ Public Class FileJobsTests
         Dim xFolder As String = NewFolder("badzip")
         File.WriteAllText(xFolder & "bad.zip", "not a zip")
         DialogCloser.Watch()
+        DialogCloser.Closed()
         MemberImport.UnzipFiles("bad.zip", xFolder, xFolder)
         Assert.False(MemberImport.IsUnzipped)
+        Assert.Single(DialogCloser.Closed())
     End Sub
 
     <Fact>

@@ -24,6 +24,7 @@ Public Module StandIns
         xSql.Engine.RunScript("IToothEDI", Path.Combine(xScripts, "IToothEDI.sql"))
         xSql.Engine.RunScript("db_iTooth_Prod", Path.Combine(xScripts, "db_iTooth_Prod.sql"))
         xSql.Start()
+        Sql(Edi, "Insert into tblMailSettings (tServer, tSender, tUser, tPassword) Values ('127.0.0.1', 'ServerMail', 'edi', 'secret')")
     End Sub
 
     ''' <summary>Runs a statement with values bound to @p0, @p1, ... and returns the rows it affected.</summary>
