@@ -208,10 +208,11 @@ Public Class MemberImport
                 Dim xCount = dsTop.Tables("Tariff-Detail").Rows.Count
                 Dim xLoop As Integer
                 For xLoop = 0 To xCount - 1
-                    Dim xTariff As String = dsTop.Tables("Tariff-Detail").Rows(0).Item("Tariff")
-                    Dim xTotal As Double = dsTop.Tables("Tariff-Detail").Rows(0).Item("Accept-Full")
-                    Dim xInit As Double = dsTop.Tables("Tariff-Detail").Rows(0).Item("Accept-Initial")
-                    Dim xMonth As Double = dsTop.Tables("Tariff-Detail").Rows(0).Item("Accept-Monthly")
+                    ' Each pass posts its own tariff line of the agreement.
+                    Dim xTariff As String = dsTop.Tables("Tariff-Detail").Rows(xLoop).Item("Tariff")
+                    Dim xTotal As Double = dsTop.Tables("Tariff-Detail").Rows(xLoop).Item("Accept-Full")
+                    Dim xInit As Double = dsTop.Tables("Tariff-Detail").Rows(xLoop).Item("Accept-Initial")
+                    Dim xMonth As Double = dsTop.Tables("Tariff-Detail").Rows(xLoop).Item("Accept-Monthly")
                     Dim xMonths As Integer
                     ' The instalment count is (full − initial) / monthly, converted to Integer
                     ' with VB rounding. For example, 5000 full, 1000 initial and 300 monthly gives

@@ -267,3 +267,73 @@ CREATE TABLE tblMHCP (
     tPrevStatus nvarchar(5) NULL
 );
 GO
+-- Members: one tblMemScheme row a membership, one tblMemDetails row a beneficiary of it.
+CREATE TABLE tblMemScheme (
+    id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FK_SchemeID int NULL,
+    tMemNumber nvarchar(20) NULL,
+    tMM_Surname nvarchar(100) NULL,
+    tMM_Name nvarchar(100) NULL,
+    tMM_Initials nvarchar(20) NULL,
+    dtePolicyStart datetime NULL,
+    txtImportFile nvarchar(300) NULL,
+    dResigned datetime NULL,
+    tStatus nvarchar(10) NULL,
+    tLogUser nvarchar(100) NULL,
+    dLogDate datetime NULL,
+    tFund nvarchar(20) NULL
+);
+GO
+CREATE TABLE tblMemDetails (
+    id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FK_MemberID int NULL,
+    nDepID int NULL,
+    tMemType nvarchar(20) NULL,
+    tSurname nvarchar(100) NULL,
+    tNames nvarchar(100) NULL,
+    tInitials nvarchar(20) NULL,
+    dDOB datetime NULL,
+    dSchemeJoin datetime NULL,
+    dSchemeBen datetime NULL,
+    tFlag1 nvarchar(5) NULL,
+    dSchemeExit datetime NULL,
+    tSchemeStatus nvarchar(20) NULL,
+    tGender nvarchar(5) NULL,
+    tTitle nvarchar(10) NULL,
+    tLanguage nvarchar(20) NULL,
+    tEmail nvarchar(100) NULL,
+    tCellNo nvarchar(30) NULL,
+    tIDNo nvarchar(20) NULL,
+    tLogDate datetime NULL,
+    tLogUser nvarchar(100) NULL
+);
+GO
+CREATE VIEW lstMemberDependant AS
+SELECT tblMemScheme.tMemNumber, tblMemScheme.id AS MemberSchemeID, tblMemDetails.nDepID, tblMemDetails.id AS MemberDetailsID
+FROM tblMemScheme INNER JOIN tblMemDetails ON tblMemDetails.FK_MemberID = tblMemScheme.id;
+GO
+-- Orthodontic agreements, one row a tariff line; the columns follow PostOrtho's INSERT.
+CREATE TABLE tblMemOrthodontics (
+    id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FK_MemberID int NOT NULL,
+    FK_DependantID int NOT NULL,
+    FK_PracticeID int NOT NULL,
+    tAuth nvarchar(50) NOT NULL,
+    tComment nvarchar(255) NULL,
+    tExplanation nvarchar(255) NULL,
+    tTariff nvarchar(10) NULL,
+    nAcceptFull decimal(18,2) NULL,
+    nAcceptInitial decimal(18,2) NULL,
+    nAcceptMonthly decimal(18,2) NULL,
+    nMonths int NULL,
+    nPaid decimal(18,2) NULL,
+    nMonthsPaid int NULL,
+    tLogUser nvarchar(100) NULL,
+    dLogDate datetime NULL,
+    tFileName nvarchar(300) NULL,
+    dQuoteDate datetime NULL,
+    blnCompleted bit NULL,
+    blnCancelled bit NULL,
+    nClaims int NULL
+);
+GO

@@ -165,6 +165,9 @@ Public Class TdsServer
             Dim xValue As Object = r.Value(r.TypeInfo())
             If xName = "" OrElse xValues.Count < 2 Then xValues.Add(xValue) Else xParams(xName) = xValue
         End While
+        ' SET options inside sp_executesql last until it returns, as in SQL Server.
+        Dim xFmtOnly As Boolean = xSession.FmtOnly
+        Dim xBrowse As Boolean = xSession.Browse
         Try
             Engine.Execute(xSession, CStr(xValues(0)), xParams, w, &HFF)
             w.Bytes(&H79) : w.Int(0)
@@ -172,6 +175,9 @@ Public Class TdsServer
         Catch ex As Exception
             w.ErrorToken(ex.Message)
             w.Done(&HFE, 2, 0, 0)
+        Finally
+            xSession.FmtOnly = xFmtOnly
+            xSession.Browse = xBrowse
         End Try
     End Sub
 
