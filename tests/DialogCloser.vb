@@ -1,8 +1,8 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Closes every dialog that the code under test opens (MsgBox) and keeps its text, so that no
-''' test waits on a person.
+''' Answers every dialog that the code under test opens (MsgBox) with OK and keeps its text, so
+''' that no test waits on a person.
 ''' </summary>
 Public Module DialogCloser
     Public ReadOnly Seen As New List(Of String)
@@ -31,7 +31,8 @@ Public Module DialogCloser
                             SyncLock Seen
                                 Seen.Add(If(xField Is Nothing, xForm.Text, CStr(xField.GetValue(xForm))))
                             End SyncLock
-                            xForm.BeginInvoke(New MethodInvoker(AddressOf xForm.Close))
+                            Dim xOk As Button = xForm.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = "OK")
+                            xForm.BeginInvoke(New MethodInvoker(Sub() If xOk IsNot Nothing Then xOk.PerformClick() Else xForm.Close()))
                         Next
                     Catch ex As Exception
                     End Try

@@ -337,3 +337,33 @@ CREATE TABLE tblMemOrthodontics (
     nClaims int NULL
 );
 GO
+-- Member import: tmpMemberList holds one member file's rows in the file's field order; Fund Number
+-- and FundNumber are set from tblSchemeTable (tOption = Policy) after the load.
+CREATE TABLE tmpMemberList (
+    [Fund Number] nvarchar(100) NULL,
+    [Policy] nvarchar(100) NULL,
+    [Status] nvarchar(100) NULL,
+    [Employer Group] nvarchar(100) NULL,
+    [Membership Number] nvarchar(100) NULL,
+    [Dependant Number] nvarchar(100) NULL,
+    [Dependant Title] nvarchar(100) NULL,
+    [Dependant Gender] nvarchar(100) NULL,
+    [Dependant First Name] nvarchar(100) NULL,
+    [Dependant Second Names] nvarchar(100) NULL,
+    [Dependant Surname] nvarchar(100) NULL,
+    [Dependant Birth Date] nvarchar(100) NULL,
+    [Dependant Initials] nvarchar(100) NULL,
+    [Dependant ID Number] nvarchar(100) NULL,
+    [Dependant Relationship] nvarchar(100) NULL,
+    [Dependant Language] nvarchar(100) NULL,
+    [Dependant Type] nvarchar(100) NULL,
+    [Dependant Status] nvarchar(100) NULL,
+    [Dependant Off Reason] nvarchar(100) NULL,
+    [Dependant On Date] nvarchar(100) NULL,
+    [Dependant Off Date] nvarchar(100) NULL,
+    [Policy End Date] nvarchar(100) NULL,
+    [Policy Start Date] nvarchar(100) NULL,
+    [Broker Code] nvarchar(100) NULL,
+    [FundNumber] nvarchar(100) NULL
+);
+GO

@@ -393,7 +393,7 @@ Public Class SqlEngine
         Dim xSets = SplitTopLevel(m.Groups("set").Value).Select(
             Function(a)
                 Dim xAt As Integer = a.IndexOf("="c)
-                Return LastName(a.Substring(0, xAt).Trim()) & " = (SELECT " & a.Substring(xAt + 1).Trim() & xFrom & " LIMIT 1)"
+                Return "[" & LastName(a.Substring(0, xAt).Trim()) & "] = (SELECT " & a.Substring(xAt + 1).Trim() & xFrom & " LIMIT 1)"
             End Function)
         Dim xWhere As New List(Of String)
         If m.Groups("kind").Value.Trim().ToUpperInvariant() = "INNER" OrElse m.Groups("kind").Value = "" Then xWhere.Add("EXISTS (SELECT 1" & xFrom & ")")
