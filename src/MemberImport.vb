@@ -252,6 +252,7 @@ Public Class MemberImport
                 .Body = xMsg
             End With
             Dim xMailClient As New System.Net.Mail.SmtpClient
+            ' The logged-on user's credentials; Mono's SmtpClient refuses UseDefaultCredentials = True.
             xMailClient.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials
             xMailClient.Host = My.Settings.SmtpHost
             xMailClient.Port = My.Settings.SmtpPort

@@ -8,9 +8,7 @@ Public Class BhfImportTests
 
     Public Sub New()
         StartDatabase()
-        Sql(Edi, "Delete from tblFTPDetails where Type = 'BHF'")
-        Sql(Edi, "Insert into tblFTPDetails (Type, System, SaveFolder, BackupFolder, LogFolder, Email, emailTo, emailFrom, emailCC) " &
-            "Values ('BHF', 'DATABASESERVER', @p0, @p1, @p2, 1, 'office@claims.example', 'edi@claims.example', '')", xSave, xBackup, xLog)
+        SetImportFolders("BHF", xSave, xBackup, xLog, True)
         ClearMail()
         DialogCloser.Closed()
     End Sub

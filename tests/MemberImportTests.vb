@@ -8,9 +8,7 @@ Public Class MemberImportTests
 
     Public Sub New()
         StartDatabase()
-        Sql(Edi, "Delete from tblFTPDetails where Type = 'Mem'")
-        Sql(Edi, "Insert into tblFTPDetails (Type, System, SaveFolder, BackupFolder, LogFolder, Email, emailTo, emailFrom, emailCC) " &
-            "Values ('Mem', 'DATABASESERVER', @p0, @p1, @p2, 1, 'members@claims.example', 'edi@claims.example', '')", xSave, xBackup, xLog)
+        SetImportFolders("Mem", xSave, xBackup, xLog, True)
         ClearMail()
         DialogCloser.Closed()
     End Sub

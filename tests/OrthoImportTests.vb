@@ -7,8 +7,7 @@ Public Class OrthoImportTests
 
     Public Sub New()
         StartDatabase()
-        Sql(Edi, "Delete from tblFTPDetails where Type = 'Mem'")
-        Sql(Edi, "Insert into tblFTPDetails (Type, System, SaveFolder, BackupFolder, LogFolder, Email) Values ('Mem', 'DATABASESERVER', @p0, @p1, @p0, 0)", xSave, xBackup)
+        SetImportFolders("Mem", xSave, xBackup, xSave, False)
         If Query(Claims, "Select id from tblMHCP where nPracNo = 'ORTHO1'").Rows.Count = 0 Then
             Sql(Claims, "Insert into tblMHCP (nPracNo, tSurname) Values ('ORTHO1', 'BRACES')")
             Sql(Claims, "Insert into tblMemScheme (FK_SchemeID, tMemNumber, tStatus, tFund) Values (1, '300001', 'Cur', 'Ortho')")

@@ -39,6 +39,13 @@ Public Module StandIns
         End Using
     End Function
 
+    ''' <summary>The tblFTPDetails row of an import type on this host: its folders, mail switch and addresses.</summary>
+    Public Sub SetImportFolders(ByVal xType As String, ByVal xSave As String, ByVal xBackup As String, ByVal xLog As String, ByVal xEmail As Boolean)
+        Sql(Edi, "Delete from tblFTPDetails where Type = @p0", xType)
+        Sql(Edi, "Insert into tblFTPDetails (Type, System, SaveFolder, BackupFolder, LogFolder, Email, emailTo, emailFrom, emailCC) " &
+            "Values (@p0, 'DATABASESERVER', @p1, @p2, @p3, @p4, 'office@claims.example', 'edi@claims.example', '')", xType, xSave, xBackup, xLog, xEmail)
+    End Sub
+
     Public Function Query(ByVal xCon As String, ByVal xText As String) As DataTable
         Dim xTable As New DataTable
         Using da As New SqlDataAdapter(xText, xCon)

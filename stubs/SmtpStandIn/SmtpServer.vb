@@ -2,47 +2,17 @@
 ' on 127.0.0.1 that accepts every login and writes each message it receives, whole, to one file
 ' in a folder. Run: mono SmtpStandIn.exe PORT FOLDER
 Public Class SmtpServer
-    Private ReadOnly xListener As TcpListener
+    Inherits LoopbackServer
     Private ReadOnly xFolder As String
     Private xCount As Integer
 
     Public Sub New(ByVal xPort As Integer, ByVal xMailFolder As String)
+        MyBase.New(xPort)
         xFolder = xMailFolder
         Directory.CreateDirectory(xFolder)
-        xListener = New TcpListener(IPAddress.Loopback, xPort)
     End Sub
 
-    Public ReadOnly Property Port As Integer
-        Get
-            Return CType(xListener.LocalEndpoint, IPEndPoint).Port
-        End Get
-    End Property
-
-    Public Sub Start()
-        xListener.Start()
-        Dim xThread As New Thread(AddressOf AcceptLoop)
-        xThread.IsBackground = True
-        xThread.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        xListener.Stop()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim xClient As TcpClient = xListener.AcceptTcpClient()
-                Dim xThread As New Thread(Sub() Serve(xClient))
-                xThread.IsBackground = True
-                xThread.Start()
-            Loop
-        Catch ex As Exception
-            ' The listener was stopped.
-        End Try
-    End Sub
-
-    Private Sub Serve(ByVal xClient As TcpClient)
+    Protected Overrides Sub Serve(ByVal xClient As TcpClient)
         Using xClient
             Dim xStream As NetworkStream = xClient.GetStream()
             Dim xIn As New StreamReader(xStream, Encoding.ASCII)

@@ -433,7 +433,6 @@ Public Class SqlEngine
         If TypeOf v Is DateTime Then Return FormatDate(CDate(v))
         If TypeOf v Is Boolean Then Return If(CBool(v), 1L, 0L)
         If TypeOf v Is Decimal OrElse TypeOf v Is Single Then Return Convert.ToDouble(v)
-        If TypeOf v Is Guid Then Return v.ToString()
         If TypeOf v Is String AndAlso Regex.IsMatch(CStr(v), "^\s*(\d{4}-\d{1,2}-\d{1,2}([ T]\d{1,2}:\d{2}(:\d{2}(\.\d+)?)?Z?)?|\d{1,2}/\d{1,2}/\d{4}( \d{1,2}:\d{2}(:\d{2})?( ?[AP]M)?)?)\s*$") Then
             Return NormalizeDate(v)
         End If

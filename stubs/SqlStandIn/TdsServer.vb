@@ -3,41 +3,16 @@
 ' batches, sp_executesql, bulk load, browse-mode key information) and keeps each database (the
 ' login's Initial Catalog) in a SQLite file of a data folder, where SqlEngine runs the T-SQL.
 Public Class TdsServer
+    Inherits LoopbackServer
     Private Const PacketSize As Integer = 4096
-    Private ReadOnly xListener As TcpListener
     Public ReadOnly Engine As SqlEngine
 
     Public Sub New(ByVal xPort As Integer, ByVal xDataFolder As String)
+        MyBase.New(xPort)
         Engine = New SqlEngine(xDataFolder)
-        xListener = New TcpListener(IPAddress.Loopback, xPort)
     End Sub
 
-    Public Sub Start()
-        xListener.Start()
-        Dim xThread As New Thread(AddressOf AcceptLoop)
-        xThread.IsBackground = True
-        xThread.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        xListener.Stop()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim xClient As TcpClient = xListener.AcceptTcpClient()
-                Dim xThread As New Thread(Sub() Serve(xClient))
-                xThread.IsBackground = True
-                xThread.Start()
-            Loop
-        Catch ex As SocketException
-            ' The listener was stopped.
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Private Sub Serve(ByVal xClient As TcpClient)
+    Protected Overrides Sub Serve(ByVal xClient As TcpClient)
         Dim xSession As New Session()
         Try
             Using xClient
@@ -266,14 +241,11 @@ Public Class TdsReader
             Case &H34 : t.Length = 2
             Case &H38, &H3A, &H3B, &H7A : t.Length = 4
             Case &H3C, &H3D, &H3E, &H7F : t.Length = 8
-            Case &H24, &H26, &H68, &H6D, &H6E, &H6F : t.Length = [Byte]()
+            Case &H26, &H68, &H6D, &H6E, &H6F : t.Length = [Byte]()
             Case &H6A, &H6C : t.Length = [Byte]() : t.Precision = [Byte]() : t.Scale = [Byte]()
-            Case &H29, &H2A, &H2B : t.Scale = [Byte]()
-            Case &H28
-            Case &HA5, &HAD : t.Length = Word16()
+            Case &H2A : t.Scale = [Byte]()
             Case &HA7, &HAF, &HE7, &HEF : t.Length = Word16() : Position += 5
             Case &H23, &H63 : t.Length = Int() : Position += 5
-            Case &H22 : t.Length = Int()
             Case Else : Throw New NotSupportedException("TDS type 0x" & t.Type.ToString("X2") & " is not supported by the stand-in")
         End Select
         Return t
@@ -283,11 +255,11 @@ Public Class TdsReader
         Dim n As Integer
         Select Case t.Type
             Case &H30, &H32, &H34, &H38, &H3A, &H3B, &H7A, &H3C, &H3D, &H3E, &H7F : n = t.Length
-            Case &HA5, &HAD, &HA7, &HAF, &HE7, &HEF
+            Case &HA7, &HAF, &HE7, &HEF
                 If t.Length = &HFFFF Then Return Plp(t)
                 n = Word16()
                 If n = &HFFFF Then Return DBNull.Value
-            Case &H23, &H63, &H22
+            Case &H23, &H63
                 n = Int()
                 If n < 0 Then Return DBNull.Value
             Case Else
@@ -313,8 +285,6 @@ Public Class TdsReader
         Select Case t.Type
             Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(b)
             Case &HA7, &HAF, &H23 : Return Encoding.GetEncoding(28591).GetString(b)
-            Case &HA5, &HAD, &H22 : Return b
-            Case &H24 : Return New Guid(b)
             Case &H30, &H32, &H34, &H38, &H26, &H7F
                 Select Case b.Length
                     Case 1 : Return CLng(b(0))
@@ -336,7 +306,6 @@ Public Class TdsReader
             Case &H3A, &H3D, &H6F
                 If b.Length = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
                 Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddTicks(CLng(BitConverter.ToUInt32(b, 4)) * 100000L \ 3L)
-            Case &H28 : Return New DateTime(1, 1, 1).AddDays(b(0) Or (b(1) << 8) Or (b(2) << 16))
             Case &H2A
                 Dim xTimeLength As Integer = b.Length - 3
                 Dim xTime As Long = 0
