@@ -107,7 +107,7 @@ Public Class SqlEngine
             Dim c As New ResultColumn With {.Name = r.GetName(i), .BaseTable = sr("BaseTableName").ToString(), .BaseColumn = sr("BaseColumnName").ToString()}
             c.IsKey = Flag(sr, "IsKey")
             c.Identity = Flag(sr, "IsAutoIncrement")
-            c.Nullable = Not IsDBNull(sr("AllowDBNull")) AndAlso CBool(sr("AllowDBNull"))
+            c.Nullable = Flag(sr, "AllowDBNull")
             SetType(c, sr, If(xHasRow, r.GetValue(i), DBNull.Value))
             c.Fixed = Not c.Nullable AndAlso c.TdsType <> &HE7 AndAlso c.TdsType <> &H6A
             xColumns.Add(c)
