@@ -450,6 +450,8 @@ Public Class BHFimport
         Catch x As Exception
             MsgBox("oops Could not store Record " & xRecord & vbCrLf & x.Message)
             MemberImport.DoLogFileEntry("General Exccception File " & xFileName & vbCrLf & x.Message & xAddress.ToString, xBHFType, LogFolder)
+        Finally
+            cnBHF.Close()
         End Try
     End Sub
     Private Shared Function AddInsertValues(ByVal xCmd As SqlCommand, ByVal ParamArray xValues() As String) As String

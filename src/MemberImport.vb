@@ -16,8 +16,7 @@ Public Class MemberImport
     Public Shared strLogFolder As String
     ''' <summary>
     ''' A failed or cancelled step sets this to False so the remaining checks in NewAddMember are
-    ''' skipped. The file loop there never sets it back, so the rest of the files skip those steps
-    ''' too.
+    ''' skipped. The file loop there sets it back to True for each file.
     ''' </summary>
     Private Shared xMemberLoadContinue = True
     ''' <summary>
@@ -519,6 +518,7 @@ Public Class MemberImport
             If fi.Name.Contains("HEALTH4ME") Then xFund = "HEALTH4ME"
             xDic.Add("FileName|" & xDatFile)
 
+            xMemberLoadContinue = True
             RemoveLeftMembers(xDatFile, xFund, Auto)
             If xMemberLoadContinue = True Then Check5MemSchemeAdd(xDatFile, xFund, Auto)
             If xMemberLoadContinue = True Then Check5MemSchemeNameChanges(xFund, xDatFile, Auto)
@@ -643,6 +643,8 @@ Public Class MemberImport
         Dim xDepType As String
         Dim xDepNo As String
         For i = 0 To xImpCount - 1
+            ' An unknown option leaves the fund NULL; like the later checks, this step passes over the row.
+            If IsDBNull(ds.Tables("tmpImport").Rows(i).Item("Fund Number")) Then Continue For
             xMemNo = ds.Tables("tmpImport").Rows(i).Item("Membership Number")
             xFundNo = ds.Tables("tmpImport").Rows(i).Item("Fund Number")
             xDepType = ds.Tables("tmpImport").Rows(i).Item("Dependant Type")
@@ -837,6 +839,8 @@ Public Class MemberImport
             f.Update(ds, "CurrentBeneficieries")
 
         Catch ex As Exception
+            ' The abort is reported in the mail, as for the second update below.
+            xDic.Add("Program Aborted|" & 2)
             xMemberLoadContinue = False
             Exit Sub
         End Try
@@ -1339,9 +1343,11 @@ Public Class MemberImport
         Next
         Try
             Dim xCB1 As New SqlCommandBuilder(da3)
-            ' Update failures are discarded without notice.
             da3.Update(ds, "RawDependants")
         Catch ex As Exception
+            ' The abort is reported in the mail in place of the count of changes.
+            xDic.Add("Program Aborted|" & 5)
+            Exit Sub
         End Try
 
         If Auto Then

@@ -131,6 +131,8 @@ Public Class TariffCalcs
         Catch ex As Exception
             MsgBox("Tariff calculation problems when doing the tariff calc on " + xTar)
             Return 0
+        Finally
+            myCon.Close()
         End Try
         Return dCalcAmt
 

@@ -25,6 +25,8 @@ Public Class WordDocCreator
             End If
         Catch ex As Exception
             Return 0
+        Finally
+            xCon.Close()
         End Try
 
     End Function

@@ -34,11 +34,20 @@ Public Class BhfImportTests
         Dim xAddressId As Integer = CInt(Query(Claims, "Select max(id) from tblAddress").Rows(0)(0))
         Sql(Claims, "Insert into tblMHCP (nPracNo, tSurname, tFirstName, blnDispensing, dteLastUpdate, intBHFID, FK_AddressID) Values ('0200002', 'OLDNAME', 'BEN', 0, '2020-01-01', 7001, @p0)", xAddressId)
         Using xZip As New ZipFile()
-            xZip.AddEntry("20240105.txt", Practice("5001", "A") & vbCrLf & Practice("7001", "U", "17=NEWNAME", "25=20240105", "30=1", "40=9 NEW ST") & vbCrLf)
+            xZip.AddEntry("20240105.txt", Practice("5001", "A") & vbCrLf & Practice("7001", "U", "17=NEWNAME", "25=20240105", "30=1", "40=9 NEW ST") & vbCrLf &
+                          Practice("5002", "A", "5=0100002", "7=0100002") & vbCrLf)
             xZip.Save(xSave & "TX240105.ZIP")
         End Using
 
-        BHFimport.ImportBHF(Edi, Claims, "BHF", True)
+        ' Posting holds one connection and each new practice takes one, so a pool of two only lasts
+        ' when every practice gives its connection back.
+        Dim xClaims As Object = LibrarySettings()("db_iTooth_Prod")
+        LibrarySettings()("db_iTooth_Prod") = LimitedPool(Claims, 2)
+        Try
+            BHFimport.ImportBHF(Edi, Claims, "BHF", True)
+        Finally
+            LibrarySettings()("db_iTooth_Prod") = xClaims
+        End Try
 
         Assert.Empty(DialogCloser.Closed())
         Dim xNew As DataRow = Assert.Single(Query(Claims, "Select * from tblMHCP where intBHFID = 5001").Rows.Cast(Of DataRow))
@@ -63,13 +72,14 @@ Public Class BhfImportTests
         Assert.Empty(Directory.GetFiles(xSave))
         Assert.Empty(Directory.GetFiles(xSave & "Extracted"))
         Dim xLogText As String = File.ReadAllText(xLog & "BHFImportLog" & Date.Today.ToString("yyyyMMdd") & ".txt")
-        For Each xLine In {"Import of file TX240105.ZIP started", "Import of file TX240105.ZIP completed", "Database posted TX240105.ZIP", "1 records updated and 1 records added"}
+        For Each xLine In {"Import of file TX240105.ZIP started", "Import of file TX240105.ZIP completed", "Database posted TX240105.ZIP", "1 records updated and 2 records added"}
             Assert.Contains(xLine, xLogText)
         Next
         Dim xMail As String = Assert.Single(Mails())
         Assert.Contains("Subject: BHF Import Report", xMail)
         Assert.Contains("20240105.txt", xMail)
         Assert.Contains("Group - 0100001 Practice - 0100001", xMail)
+        Assert.Contains("Group - 0100002 Practice - 0100002", xMail)
     End Sub
 
     <Fact>

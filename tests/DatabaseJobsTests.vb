@@ -48,6 +48,10 @@ Public Class DatabaseJobsTests
         Assert.Equal(201D, CDec(TariffCalcs.CalcTariffAmt(Claims, "8101", "2024-06-01", "54", 500D, 2D, xSchemeId)))
         Assert.Equal(201D, CDec(TariffCalcs.CalcTariffAmt(Claims, "8101", "2024-06-01", "54", 500D, 2D, "09", True)))
         Assert.Equal(0D, CDec(TariffCalcs.CalcTariffAmt(Claims, "8101", "2025-06-01", "54", 500D, 2D, "10", True)))
+        ' A lookup that finds nothing gives its connection back, so a one-connection pool still prices the next line.
+        Dim xOnePool As String = LimitedPool(Claims, 1)
+        Assert.Equal(0D, CDec(TariffCalcs.CalcTariffAmt(xOnePool, "8101", "2025-06-01", "54", 500D, 2D, "10", True)))
+        Assert.Equal(201D, CDec(TariffCalcs.CalcTariffAmt(xOnePool, "8101", "2024-06-01", "54", 500D, 2D, "10", True)))
     End Sub
 
     <Fact>
@@ -67,6 +71,9 @@ Public Class DatabaseJobsTests
         Sql(Claims, "Insert into tblBatchSummary (tBatchNo, dBatchReceive) Values ('B1001', @p0)", #3/4/2024 10:30:00 AM#)
         Assert.Equal(#3/4/2024 10:30:00 AM#, WordDocCreator.GetBatchDateReceive(Claims, "B1001"))
         Assert.Equal(0, WordDocCreator.GetBatchDateReceive(Claims, "B9999"))
+        Dim xOnePool As String = LimitedPool(Claims, 1)
+        Assert.Equal(#3/4/2024 10:30:00 AM#, WordDocCreator.GetBatchDateReceive(xOnePool, "B1001"))
+        Assert.Equal(#3/4/2024 10:30:00 AM#, WordDocCreator.GetBatchDateReceive(xOnePool, "B1001"))
     End Sub
 
     <Fact>

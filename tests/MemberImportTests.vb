@@ -101,6 +101,44 @@ Public Class MemberImportTests
         Assert.True(File.Exists(xBackup & "readme.txt"))
     End Sub
 
+    Private Sub PlaceMemberFile(ByVal xName As String, ByVal ParamArray xRows() As String)
+        Using xZip As New ZipFile()
+            xZip.AddEntry(xName & ".dat", String.Join(vbCrLf, xRows.Select(Function(r) r.Replace("MOMPLAN", "TOPPLAN")).Concat({"END"})))
+            xZip.Save(xSave & xName & ".zip")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AutoImportMember_ReportsAFailedStepAndTheNextRunStillChecks()
+        Sql(Claims, "Insert into tblSchemeTable (tSchemeCode, tOption) Values ('TOP', 'TOPPLAN')")
+        Sql(Claims, "Insert into tblMemScheme (FK_SchemeID, tMemNumber, tMM_Surname, tMM_Name, tMM_Initials, tStatus, tFund) Select id, '500001', 'Kruger', 'Kate', 'K', 'Cur', 'Topmed' from tblSchemeTable where tOption = 'TOPPLAN'")
+        Dim m1 As Integer = CInt(Query(Claims, "Select id from tblMemScheme where tMemNumber = '500001'").Rows(0)(0))
+        AddDependant(m1, 0, "Main", "Kruger", "Kate", "K", #7/7/1977#, "7707070000001")
+        AddDependant(m1, 1, "Spouse", "Kruger", "Piet", "P", #8/8/1978#, "7808080000002")
+
+        ' A leaver of an unknown option is passed over; a joiner's name is too long for the table.
+        PlaceMemberFile("CON466B_TOPMED_1",
+            Row("LEFT SCHEME", "500009", "1", "GONE", "", "AWAY", "01-JAN-90", "G", "9001010000003", "D", "2024-02-01").Replace("MOMPLAN", "OLDPLAN"),
+            Row("Current", "500002", "0", "ANNA-MARIE CHRISTINA", "ELIZABETH JOHANNA", "BOTHA", "12-MAR-87", "AC", "8703120000004", "H"),
+            Row("Current", "500001", "0", "KATE", "", "KRUGER", "07-JUL-77", "K", "7707070000001", "H"))
+        MemberImport.AutoImportMember(Edi, Claims)
+        Assert.Contains("Program Aborted 2", Assert.Single(Mails()))
+        Assert.Empty(Query(Claims, "Select * from tblMemScheme where tMemNumber = '500002'").Rows)
+
+        ' The next run checks again; a detail change the table refuses is reported, not counted.
+        ClearMail()
+        PlaceMemberFile("CON466B_TOPMED_2",
+            Row("Current", "500001", "0", "KATE", "", "KRUGER-SMIT", "07-JUL-77", "K", "7707070000001", "H"),
+            Row("Current", "500001", "1", "MARIA MAGDALENA JOHANNA CHRISTINA", "", "KRUGER", "08-AUG-78", "P", "7808080000002", "S"))
+        MemberImport.AutoImportMember(Edi, Claims)
+        Dim xMail As String = Assert.Single(Mails())
+        Assert.Contains("MainMembersChanged 1", xMail)
+        Assert.Equal("Kruger-Smit", Query(Claims, "Select tMM_Surname from tblMemScheme where id = " & m1).Rows(0)(0))
+        Assert.Contains("Program Aborted 5", xMail)
+        Assert.DoesNotContain("DependantDetailChanges", xMail)
+        Assert.Empty(DialogCloser.Closed())
+    End Sub
+
     <Fact>
     Public Sub AutoImportMember_WithNoZipLogsAndMailsThatNothingCame()
         MemberImport.AutoImportMember(Edi, Claims)

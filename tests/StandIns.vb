@@ -46,6 +46,12 @@ Public Module StandIns
             "Values (@p0, 'DATABASESERVER', @p1, @p2, @p3, @p4, 'office@claims.example', 'edi@claims.example', '')", xType, xSave, xBackup, xLog, xEmail)
     End Sub
 
+    ''' <summary>A connection string with a pool of its own that holds xSize connections, so that once a
+    ''' caller leaves them all open the next Open times out after a second.</summary>
+    Public Function LimitedPool(ByVal xCon As String, ByVal xSize As Integer) As String
+        Return xCon & ";Max Pool Size=" & xSize & ";Connect Timeout=1;Application Name=" & Guid.NewGuid().ToString("N")
+    End Function
+
     Public Function Query(ByVal xCon As String, ByVal xText As String) As DataTable
         Dim xTable As New DataTable
         Using da As New SqlDataAdapter(xText, xCon)
@@ -80,11 +86,15 @@ Public Module StandIns
     ''' library's settings are copied from this assembly's .config (which Mono does load) once.
     ''' </summary>
     Private xApplied As Boolean
+    Public Function LibrarySettings() As System.Configuration.ApplicationSettingsBase
+        Dim xSettingsType As Type = GetType(iToothSharedCode.Security).Assembly.GetType("iToothSharedCode.My.MySettings")
+        Return CType(xSettingsType.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
+    End Function
+
     Private Sub ApplySettings()
         If xApplied Then Return
         xApplied = True
-        Dim xSettingsType As Type = GetType(iToothSharedCode.Security).Assembly.GetType("iToothSharedCode.My.MySettings")
-        Dim xSettings = CType(xSettingsType.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
+        Dim xSettings = LibrarySettings()
         Dim xSection = CType(System.Configuration.ConfigurationManager.GetSection("applicationSettings/iToothSharedCode.My.MySettings"), System.Configuration.ClientSettingsSection)
         For Each xElement As System.Configuration.SettingElement In xSection.Settings
             xSettings(xElement.Name) = Convert.ChangeType(xElement.Value.ValueXml.InnerText, xSettings.Properties(xElement.Name).PropertyType)

@@ -267,13 +267,14 @@ CREATE TABLE tblMHCP (
     tPrevStatus nvarchar(5) NULL
 );
 GO
--- Members: one tblMemScheme row a membership, one tblMemDetails row a beneficiary of it.
+-- Members: one tblMemScheme row a membership, one tblMemDetails row a beneficiary of it. Names
+-- hold 32 characters, the width the member import cuts longer dependant names to.
 CREATE TABLE tblMemScheme (
     id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     FK_SchemeID int NULL,
     tMemNumber nvarchar(20) NULL,
     tMM_Surname nvarchar(100) NULL,
-    tMM_Name nvarchar(100) NULL,
+    tMM_Name nvarchar(32) NULL,
     tMM_Initials nvarchar(20) NULL,
     dtePolicyStart datetime NULL,
     txtImportFile nvarchar(300) NULL,
@@ -290,7 +291,7 @@ CREATE TABLE tblMemDetails (
     nDepID int NULL,
     tMemType nvarchar(20) NULL,
     tSurname nvarchar(100) NULL,
-    tNames nvarchar(100) NULL,
+    tNames nvarchar(32) NULL,
     tInitials nvarchar(20) NULL,
     dDOB datetime NULL,
     dSchemeJoin datetime NULL,

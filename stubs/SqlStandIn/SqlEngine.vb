@@ -348,9 +348,10 @@ Public Class SqlEngine
     End Function
 
     ''' <summary>IDENTITY columns become SQLite's row ids; text columns compare as SQL Server's
-    ''' case-insensitive collation does.</summary>
+    ''' case-insensitive collation does, and refuse a longer value than their declared length.</summary>
     Private Shared Function TranslateCreate(ByVal xSql As String) As String
         xSql = Regex.Replace(xSql, "\bint\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?\s+PRIMARY\s+KEY", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
+        xSql = Regex.Replace(xSql, "(\[[^\]]+\]|""[^""]+""|\w+)\s+n?(var)?char\s*\(\s*(\d+)\s*\)", "$0 CONSTRAINT [String or binary data would be truncated] CHECK (length($1) <= $3)", RegexOptions.IgnoreCase)
         Return Regex.Replace(xSql, "\b(n?varchar|n?char|n?text)\b(\s*\(\s*(\d+|max)\s*\))?", "$0 COLLATE TSQL", RegexOptions.IgnoreCase)
     End Function
 
