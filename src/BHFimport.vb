@@ -24,6 +24,7 @@ Public Class BHFimport
     Public Shared Sub ImportBHF(ByVal strConEDI As String, ByVal strConClaims As String, ByVal xBHFType As String, Optional ByVal Auto As Boolean = False)
         xConEDI.ConnectionString = strConEDI
         xConClaims.ConnectionString = strConClaims
+        AddedPractices.Clear()
         GetLogonDetails(xBHFType)
         Dim xDirectory As New System.IO.DirectoryInfo(dsLogon.Tables("FTPDetails").Rows(0).Item("SaveFolder").ToString)
         LogFolder = dsLogon.Tables("FTPDetails").Rows(0).Item("LogFolder").ToString
@@ -482,7 +483,8 @@ Public Class BHFimport
             cn.Open()
             cmd.ExecuteNonQuery()
         Catch x As Exception
-
+            ' Old staging rows would be posted again with this file's rows.
+            Throw
         End Try
 
         Dim iInsertRecCount As Long = 0

@@ -150,10 +150,10 @@ Public Class MemberImport
             Else
                 xDupCount = xDupCount + 1
             End If
-            ' xPracid is reset to Nothing for every row, so any failed lookup, including a missing
-            ' member or dependant, ends in this branch.
+            ' xPracid is reset to Nothing for every row, so any failed lookup ends in this branch; a
+            ' found member and dependant leave xFindRecord set, so then the practice is at fault.
             If String.IsNullOrEmpty(xFindRecord) Or String.IsNullOrEmpty(xPracid) Then
-                If String.IsNullOrEmpty(xPracid) Then
+                If Not String.IsNullOrEmpty(xFindRecord) Then
                     xErr = xErr & "Could not load Record No " & i & " from your file name (Practice " & xPractice & " is invalid) - " & xFile & vbNewLine
                 Else
                     xErr = xErr & "Could not load Record No " & i & " from your file name (Member dependant  " & xMemNo & " is invalid) - " & xFile & vbNewLine
@@ -223,13 +223,16 @@ Public Class MemberImport
                     Dim iTariff As String = "Insert into tblMemOrthodontics Values(" & xMemberID & "," & xDeID & "," & xPID & ",@Auth," & xCom & "," & xExp & ",@Tariff," &
                                             xTotal & "," & xInit & "," & xMonth & "," & xMonths & "," & 0 & "," & 0 & ",@User,'" & xStringDate & "',@File, '" & xDate.ToString("MM/dd/yyyy") & "', 0,0,0)"
                     xConClaims.Open()
-                    Dim xCommand As New SqlCommand(iTariff, xConClaims)
-                    xCommand.Parameters.AddWithValue("@Auth", xAuth)
-                    xCommand.Parameters.AddWithValue("@Tariff", xTariff)
-                    xCommand.Parameters.AddWithValue("@User", My.User.Name)
-                    xCommand.Parameters.AddWithValue("@File", If(xFile, String.Empty))
-                    xCommand.ExecuteNonQuery()
-                    xConClaims.Close()
+                    Try
+                        Dim xCommand As New SqlCommand(iTariff, xConClaims)
+                        xCommand.Parameters.AddWithValue("@Auth", xAuth)
+                        xCommand.Parameters.AddWithValue("@Tariff", xTariff)
+                        xCommand.Parameters.AddWithValue("@User", My.User.Name)
+                        xCommand.Parameters.AddWithValue("@File", If(xFile, String.Empty))
+                        xCommand.ExecuteNonQuery()
+                    Finally
+                        xConClaims.Close()
+                    End Try
                 Next
                 dsTop.Dispose()
             End If
@@ -247,7 +250,7 @@ Public Class MemberImport
             Dim xMailTo As String = "importerrors@claims.example"
             Dim xMailMessage As New System.Net.Mail.MailMessage(New System.Net.Mail.MailAddress("fileloaderror@claims.example"), New System.Net.Mail.MailAddress(xMailTo))
             With xMailMessage
-                .Subject = "Ortho File loading Error"
+                .Subject = xSbj
                 .Body = xMsg
             End With
             Dim xMailClient As New System.Net.Mail.SmtpClient
@@ -470,8 +473,10 @@ Public Class MemberImport
             Console.WriteLine("Files to load = " & aryFiNew.Length)
         Catch ex As Exception
             MsgBox("Error in getting the files to Unzip" & ex.Message.ToString)
+            Exit Sub
         End Try
         TestEmailVariable.xBody = String.Empty
+        xDic.Clear()
         For Each fi In aryFiNew
             Try
 
@@ -882,7 +887,7 @@ Public Class MemberImport
                 If xSearchView2(loop2).Item("Dependant Type") = "D" Then xDepType = "Dependant"
                 xDep2.Item("tMemType") = xDepType
                 xDep2.Item("tSurname") = StrConv(xSearchView2(loop2).Item("Dependant Surname"), VbStrConv.ProperCase)
-                xDep2.Item("tNames") = StrConv(xSearchView2(loop2).Item("Dependant First Name"), VbStrConv.ProperCase) & StrConv(xSearchView2(loop2).Item("Dependant Second Names"), VbStrConv.ProperCase)
+                xDep2.Item("tNames") = Trim(StrConv(xSearchView2(loop2).Item("Dependant First Name"), VbStrConv.ProperCase) & " " & StrConv(xSearchView2(loop2).Item("Dependant Second Names"), VbStrConv.ProperCase))
                 xDep2.Item("tInitials") = xSearchView2(loop2).Item("Dependant Initials")
                 Dim xDob As Date = DateTime.Parse(xSearchView2(loop2).Item("Dependant Birth Date"))
                 Dim xBDate As Date = CDate(xDob.ToShortDateString)

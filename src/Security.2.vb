@@ -24,7 +24,7 @@ Public Class Security
             securityconn.Open()
             cmd.Parameters.AddWithValue("@Sys", xSys)
             cmd.Parameters.AddWithValue("@LoggedUser", xUser)
-            cmd.Parameters.AddWithValue("@NetworkUser", Environment.UserDomainName & "\\" & Environment.UserName)
+            cmd.Parameters.AddWithValue("@NetworkUser", Environment.UserDomainName & "\" & Environment.UserName)
             cmd.Parameters.AddWithValue("@UserMachine", My.Computer.Name.ToString)
             cmd.Parameters.AddWithValue("@LogDate", Date.Now)
             cmd.Parameters.AddWithValue("@Action", xAction)

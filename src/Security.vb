@@ -111,7 +111,7 @@ Public Class iTooth_Identity
             hashedString = Security.HashSHA1(password)
             Return hashedString = hashText
         Catch e As Exception
-            Return ""
+            Return False
         End Try
     End Function
     '-------------------------------------------------------------------------
@@ -135,6 +135,8 @@ Public Class iTooth_Identity
 
         Catch e As Exception
             Return ""
+        Finally
+            conn.Close()
         End Try
 
     End Function

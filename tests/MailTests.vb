@@ -4,9 +4,9 @@ Public Class MailTests
     <Fact>
     Public Sub MemberSendErrMail_ReachesTheConfiguredServer()
         ClearMail()
-        MemberImport.SendErrMail("Could not load Record No 3", "ignored")
+        MemberImport.SendErrMail("Could not load Record No 3", "Error Report - Ortho File Loading")
         Dim xMail As String = Assert.Single(Mails())
-        Assert.Contains("Subject: Ortho File loading Error", xMail)
+        Assert.Contains("Subject: Error Report - Ortho File Loading", xMail)
         Assert.Contains("importerrors@claims.example", xMail)
         Assert.Contains("fileloaderror@claims.example", xMail)
         Assert.Contains("Could not load Record No 3", xMail)

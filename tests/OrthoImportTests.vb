@@ -50,7 +50,7 @@ Public Class OrthoImportTests
         Assert.Empty(Query(Claims, "Select * from tblMemOrthodontics where tAuth = 'A200'").Rows)
 
         Dim xMail As String = Assert.Single(Mails())
-        Assert.Contains("Subject: Ortho File loading Error", xMail)
+        Assert.Contains("Subject: Error Report - Ortho File Loading", xMail)
         Assert.Contains("Practice NOPRAC is invalid", xMail)
         Assert.True(File.Exists(xBackup & "ORTHO001.zip"))
         Assert.Empty(Directory.GetFiles(xSave))
