@@ -71,6 +71,7 @@ Public Class DatabaseJobsTests
         Sql(Claims, "Insert into tblBatchSummary (tBatchNo, dBatchReceive) Values ('B1001', @p0)", #3/4/2024 10:30:00 AM#)
         Assert.Equal(#3/4/2024 10:30:00 AM#, WordDocCreator.GetBatchDateReceive(Claims, "B1001"))
         Assert.Equal(0, WordDocCreator.GetBatchDateReceive(Claims, "B9999"))
+        ' The second lookup needs the one connection that the first gave back.
         Dim xOnePool As String = LimitedPool(Claims, 1)
         Assert.Equal(#3/4/2024 10:30:00 AM#, WordDocCreator.GetBatchDateReceive(xOnePool, "B1001"))
         Assert.Equal(#3/4/2024 10:30:00 AM#, WordDocCreator.GetBatchDateReceive(xOnePool, "B1001"))

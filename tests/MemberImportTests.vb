@@ -15,8 +15,9 @@ Public Class MemberImportTests
 
     ''' <summary>A member file row: fund, policy, status, member, dependant, names, birth date, initials, ID, type, off date.</summary>
     Private Shared Function Row(ByVal xStatus As String, ByVal xMember As String, ByVal xDep As String, ByVal xFirst As String, ByVal xSecond As String, ByVal xSurname As String,
-                                ByVal xBirth As String, ByVal xInitials As String, ByVal xId As String, ByVal xType As String, Optional ByVal xOff As String = "") As String
-        Return String.Join(",", {"MOM", "MOMPLAN", xStatus, "ACME", xMember, xDep, "", "", xFirst, xSecond, xSurname, xBirth, xInitials, xId, "", "ENG", xType, "A", "",
+                                ByVal xBirth As String, ByVal xInitials As String, ByVal xId As String, ByVal xType As String, Optional ByVal xOff As String = "",
+                                Optional ByVal xPolicy As String = "MOMPLAN") As String
+        Return String.Join(",", {"MOM", xPolicy, xStatus, "ACME", xMember, xDep, "", "", xFirst, xSecond, xSurname, xBirth, xInitials, xId, "", "ENG", xType, "A", "",
                                  "2020-01-01", xOff, "", "2020-01-01", "BRK"})
     End Function
 
@@ -30,6 +31,14 @@ Public Class MemberImportTests
                                     ByVal xBirth As Date, ByVal xId As String, Optional ByVal xStatus As String = "Active")
         Sql(Claims, "Insert into tblMemDetails (FK_MemberID, nDepID, tMemType, tSurname, tNames, tInitials, dDOB, dSchemeJoin, dSchemeExit, tSchemeStatus, tIDNo) " &
             "Values (@p0, @p1, @p2, @p3, @p4, @p5, @p6, '2020-01-01', '2079-06-06', @p7, @p8)", xMember, xDep, xType, xSurname, xNames, xInitials, xBirth, xStatus, xId)
+    End Sub
+
+    ''' <summary>Zips the rows, ended by END, as xName.dat into xName.zip in the import folder.</summary>
+    Private Sub PlaceMemberFile(ByVal xName As String, ByVal ParamArray xRows() As String)
+        Using xZip As New ZipFile()
+            xZip.AddEntry(xName & ".dat", String.Join(vbCrLf, xRows.Concat({"END"})))
+            xZip.Save(xSave & xName & ".zip")
+        End Using
     End Sub
 
     Private Shared Function Dependant(ByVal xMember As String, ByVal xDep As Integer) As DataRow
@@ -52,7 +61,7 @@ Public Class MemberImportTests
         AddDependant(m2, 0, "Main", "Nel", "Luke", "L", #3/3/1970#, "7003030000006", "Left")
         Dim m1 As Integer = AddMember("400001", "Doe", "John", "J")
         AddDependant(m1, 0, "Main", "Doe", "John", "J", #4/4/1965#, "6504040000007")
-        Dim xFile As String = String.Join(vbCrLf, {
+        PlaceMemberFile("CON466B_MOMENTUM_0105",
             Row("Current", "400006", "0", "ANNA", "", "BOTHA", "12-MAR-87", "A", "8703120000001", "H"),
             Row("Current", "400005", "0", "PETER", "", "JONES", "01-JAN-80", "P", "8001010000002", "H"),
             Row("LEFT SCHEME", "400005", "1", "TIM", "", "JONES", "01-JAN-10", "T", "1001010000008", "D", "2024-02-01"),
@@ -60,11 +69,7 @@ Public Class MemberImportTests
             Row("Current", "400004", "0", "KARL", "", "SMIT", "02-FEB-75", "K", "7502020000004", "H"),
             Row("Current", "400004", "1", "MARY", "ANN", "SMITH", "05-JUN-90", "MA", "9006050000005", "S"),
             Row("Current", "400002", "0", "LUKE", "", "NEL", "03-MAR-70", "L", "7003030000006", "H"),
-            Row("Current", "400001", "0", "JOHN", "", "DOE", "04-APR-65", "J", "6504040000007", "H"), "END"})
-        Using xZip As New ZipFile()
-            xZip.AddEntry("CON466B_MOMENTUM_0105.dat", xFile)
-            xZip.Save(xSave & "CON466B_MOMENTUM_0105.zip")
-        End Using
+            Row("Current", "400001", "0", "JOHN", "", "DOE", "04-APR-65", "J", "6504040000007", "H"))
         File.WriteAllText(xSave & "readme.txt", "left over")
 
         MemberImport.AutoImportMember(Edi, Claims)
@@ -101,13 +106,6 @@ Public Class MemberImportTests
         Assert.True(File.Exists(xBackup & "readme.txt"))
     End Sub
 
-    Private Sub PlaceMemberFile(ByVal xName As String, ByVal ParamArray xRows() As String)
-        Using xZip As New ZipFile()
-            xZip.AddEntry(xName & ".dat", String.Join(vbCrLf, xRows.Select(Function(r) r.Replace("MOMPLAN", "TOPPLAN")).Concat({"END"})))
-            xZip.Save(xSave & xName & ".zip")
-        End Using
-    End Sub
-
     <Fact>
     Public Sub AutoImportMember_ReportsAFailedStepAndTheNextRunStillChecks()
         Sql(Claims, "Insert into tblSchemeTable (tSchemeCode, tOption) Values ('TOP', 'TOPPLAN')")
@@ -118,9 +116,9 @@ Public Class MemberImportTests
 
         ' A leaver of an unknown option is passed over; a joiner's name is too long for the table.
         PlaceMemberFile("CON466B_TOPMED_1",
-            Row("LEFT SCHEME", "500009", "1", "GONE", "", "AWAY", "01-JAN-90", "G", "9001010000003", "D", "2024-02-01").Replace("MOMPLAN", "OLDPLAN"),
-            Row("Current", "500002", "0", "ANNA-MARIE CHRISTINA", "ELIZABETH JOHANNA", "BOTHA", "12-MAR-87", "AC", "8703120000004", "H"),
-            Row("Current", "500001", "0", "KATE", "", "KRUGER", "07-JUL-77", "K", "7707070000001", "H"))
+            Row("LEFT SCHEME", "500009", "1", "GONE", "", "AWAY", "01-JAN-90", "G", "9001010000003", "D", "2024-02-01", "OLDPLAN"),
+            Row("Current", "500002", "0", "ANNA-MARIE CHRISTINA", "ELIZABETH JOHANNA", "BOTHA", "12-MAR-87", "AC", "8703120000004", "H", xPolicy:="TOPPLAN"),
+            Row("Current", "500001", "0", "KATE", "", "KRUGER", "07-JUL-77", "K", "7707070000001", "H", xPolicy:="TOPPLAN"))
         MemberImport.AutoImportMember(Edi, Claims)
         Assert.Contains("Program Aborted 2", Assert.Single(Mails()))
         Assert.Empty(Query(Claims, "Select * from tblMemScheme where tMemNumber = '500002'").Rows)
@@ -128,8 +126,8 @@ Public Class MemberImportTests
         ' The next run checks again; a detail change the table refuses is reported, not counted.
         ClearMail()
         PlaceMemberFile("CON466B_TOPMED_2",
-            Row("Current", "500001", "0", "KATE", "", "KRUGER-SMIT", "07-JUL-77", "K", "7707070000001", "H"),
-            Row("Current", "500001", "1", "MARIA MAGDALENA JOHANNA CHRISTINA", "", "KRUGER", "08-AUG-78", "P", "7808080000002", "S"))
+            Row("Current", "500001", "0", "KATE", "", "KRUGER-SMIT", "07-JUL-77", "K", "7707070000001", "H", xPolicy:="TOPPLAN"),
+            Row("Current", "500001", "1", "MARIA MAGDALENA JOHANNA CHRISTINA", "", "KRUGER", "08-AUG-78", "P", "7808080000002", "S", xPolicy:="TOPPLAN"))
         MemberImport.AutoImportMember(Edi, Claims)
         Dim xMail As String = Assert.Single(Mails())
         Assert.Contains("MainMembersChanged 1", xMail)

@@ -81,16 +81,17 @@ Public Module StandIns
         Next
     End Sub
 
-    ''' <summary>
-    ''' Mono's settings provider reads the entry assembly's .config, and the test host has none, so the
-    ''' library's settings are copied from this assembly's .config (which Mono does load) once.
-    ''' </summary>
-    Private xApplied As Boolean
+    ''' <summary>The library's My.Settings, which is Friend to it.</summary>
     Public Function LibrarySettings() As System.Configuration.ApplicationSettingsBase
         Dim xSettingsType As Type = GetType(iToothSharedCode.Security).Assembly.GetType("iToothSharedCode.My.MySettings")
         Return CType(xSettingsType.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
     End Function
 
+    ''' <summary>
+    ''' Mono's settings provider reads the entry assembly's .config, and the test host has none, so the
+    ''' library's settings are copied from this assembly's .config (which Mono does load) once.
+    ''' </summary>
+    Private xApplied As Boolean
     Private Sub ApplySettings()
         If xApplied Then Return
         xApplied = True
