@@ -979,10 +979,10 @@ Public Class MemberImport
             Dim xPresRow As DataRowView = xPresView.Item(row)
             Dim xDevRow As DataRowView = xDevView.Item(row)
 
-            Dim xIni As String = Trim(xDevRow.Item(8).ToString.ToUpper & " " & xDevRow.Item(9).ToString.ToUpper)
+            Dim xNames As String = Trim(xDevRow.Item(8).ToString.ToUpper & " " & xDevRow.Item(9).ToString.ToUpper)
             ' The comparison ignores case. Any difference rewrites all three fields in proper
             ' case.
-            If xPresRow.Item(3).ToString.ToUpper = xDevRow.Item(10).ToString.ToUpper And Trim(xPresRow.Item(4).ToString.ToUpper) = xIni _
+            If xPresRow.Item(3).ToString.ToUpper = xDevRow.Item(10).ToString.ToUpper And Trim(xPresRow.Item(4).ToString.ToUpper) = xNames _
             And xPresRow.Item(5) = xDevRow.Item(12) Then
             Else
                 xPresRow.Item(3) = StrConv(xDevRow.Item(10), VbStrConv.ProperCase)
@@ -1010,9 +1010,9 @@ Public Class MemberImport
 
     ''' <summary>
     ''' Reconciles active dependants with the file's Current rows, both sorted by member number
-    ''' descending, then dependant number. Here xPresRow is the file row and xPresRow1 the stored
-    ''' row. A file row missing from the database goes to xOld for insert, a returning one to xNew
-    ''' for reactivation, and a stored row missing from the file to xRemoved to be marked Left.
+    ''' descending, then dependant number. A file row missing from the database goes to xAdded for
+    ''' insert, a returning one to xRestored for reactivation, and a stored row missing from the
+    ''' file to xRemoved to be marked Left.
     ''' </summary>
     Shared Sub Check5MemDetails(ByVal xFile As String, ByVal xFund As String, Optional ByVal Auto As Boolean = False)
         Dim xArray As String() = xFile.Split("\")
@@ -1031,72 +1031,68 @@ Public Class MemberImport
         Dim xDevView As New DataView(ds.Tables("tmpImport"), "Status = 'CURRENT' AND Len([Fund Number]) > 0", "[Membership Number] Desc, [Dependant Number]", DataViewRowState.CurrentRows)
         Dim xPresView As New DataView(ds.Tables("CurrentMembers"), "tSchemeStatus = 'Active' and MemberNo <> '8'", "MemberNo Desc, DepNo", DataViewRowState.CurrentRows)
 
-        Dim xNew As New ArrayList
-        Dim xOld As New ArrayList
-        Dim xWait As New ArrayList
         Dim xRestored As New ArrayList
+        Dim xAdded As New ArrayList
+        Dim xWait As New ArrayList
+        Dim xMatched As New ArrayList
         Dim xRemoved As New ArrayList
         Dim x As Integer
         Dim y1 As Integer
         Dim y2 As Integer
+        Dim xDevRow As DataRowView
         Dim xPresRow As DataRowView
-        Dim xPresRow1 As DataRowView
         Dim xStart As Date = Date.Now
         Dim xLine As Boolean = True
         Dim xLastGood As String = String.Empty
         If ds.Tables("CurrentMembers").Rows.Count = 0 Then Exit Sub
         For row = 0 To xDevView.Count - 1
             Try
-                xPresRow = xDevView(row)
-                xPresRow1 = xPresView(y1)
+                xDevRow = xDevView(row)
+                xPresRow = xPresView(y1)
                 ' Reading the next file row throws on the last row, so that row is handled in the
                 ' Catch, which then ends the loop. Stored rows after that point are not examined.
-                Dim xDevRow As DataRowView = xDevView(row + 1)
+                Dim xNextDevRow As DataRowView = xDevView(row + 1)
                 y2 = y2 + 1
                 x = x + 1
 
-                If xPresRow.Item(4) = xPresRow1.Item(22) And xPresRow.Item(5) = xPresRow1.Item(2) Then
+                If xDevRow.Item(4) = xPresRow.Item(22) And xDevRow.Item(5) = xPresRow.Item(2) Then
                     y1 = y1 + 1
                     xLine = True
-                    xRestored.Add(xPresRow.Item(4))
+                    xMatched.Add(xDevRow.Item(4))
                     x = y2
-                    xLastGood = xPresRow.Item(4)
+                    xLastGood = xDevRow.Item(4)
                     Console.WriteLine(row)
-                ElseIf xLastGood = xPresRow.Item(4) Or (xPresRow.Item(4) = xPresRow1.Item(22) And xPresRow.Item(5) <> xPresRow1.Item(2)) Then
-                    xWait.Add(xPresRow.Item(4) & "/" & xPresRow.Item(5))
-                    xOld.Add(xPresRow.Item(4) & "|" & xPresRow.Item(5) & "|" & xPresRow.Item(6) & "|" & xPresRow.Item(7) &
-                             "|" & xPresRow.Item(8) & "|" & xPresRow.Item(9) & "|" & xPresRow.Item(10) & "|" & xPresRow.Item(11) &
-                             "|" & xPresRow.Item(12) & "|" & xPresRow.Item(13) & "|" & xPresRow.Item(14) & "|" & xPresRow.Item(15) &
-                             "|" & xPresRow.Item(16) & "|" & xPresRow.Item(17) & "|" & xPresRow.Item(18) & "|" & xPresRow.Item(19) &
-                             "|" & xPresRow.Item(20) & "|" & xPresRow.Item(21) & "|" & xPresRow.Item(22) & "|" & xPresRow.Item(23) &
-                             "|" & xPresRow.Item(24))
-                    Console.WriteLine("Added - " & row.ToString & " - " & xPresRow.Item(4) & "/" & xPresRow.Item(5))
-                ElseIf xPresRow1.Item(22) = xDevRow.Item(4) And xPresRow1.Item(2) = xDevRow.Item(5) Then
-                    Console.WriteLine("Restored - " & xPresRow1.Item(22) & "/" & xPresRow1.Item(2))
-                    xNew.Add(xPresRow.Item(4) & "/" & xPresRow.Item(5) & "|" & xPresRow.Item(0))
+                ElseIf xLastGood = xDevRow.Item(4) Or (xDevRow.Item(4) = xPresRow.Item(22) And xDevRow.Item(5) <> xPresRow.Item(2)) Then
+                    xWait.Add(xDevRow.Item(4) & "/" & xDevRow.Item(5))
+                    xAdded.Add(xDevRow.Item(4) & "|" & xDevRow.Item(5) & "|" & xDevRow.Item(6) & "|" & xDevRow.Item(7) &
+                             "|" & xDevRow.Item(8) & "|" & xDevRow.Item(9) & "|" & xDevRow.Item(10) & "|" & xDevRow.Item(11) &
+                             "|" & xDevRow.Item(12) & "|" & xDevRow.Item(13) & "|" & xDevRow.Item(14) & "|" & xDevRow.Item(15) &
+                             "|" & xDevRow.Item(16) & "|" & xDevRow.Item(17) & "|" & xDevRow.Item(18) & "|" & xDevRow.Item(19) &
+                             "|" & xDevRow.Item(20) & "|" & xDevRow.Item(21) & "|" & xDevRow.Item(22) & "|" & xDevRow.Item(23) &
+                             "|" & xDevRow.Item(24))
+                    Console.WriteLine("Added - " & row.ToString & " - " & xDevRow.Item(4) & "/" & xDevRow.Item(5))
+                ElseIf xPresRow.Item(22) = xNextDevRow.Item(4) And xPresRow.Item(2) = xNextDevRow.Item(5) Then
+                    Console.WriteLine("Restored - " & xPresRow.Item(22) & "/" & xPresRow.Item(2))
+                    xRestored.Add(xDevRow.Item(4) & "/" & xDevRow.Item(5) & "|" & xDevRow.Item(0))
                     y1 = y1 + 1
                 Else
-                    Console.WriteLine("Deleted - " & xPresRow1.Item(22) & "/" & xPresRow1.Item(2))
-                    xRemoved.Add(xPresRow1.Item(22) & "/" & xPresRow1.Item(2) & "|" & xPresRow1.Item(0))
+                    Console.WriteLine("Deleted - " & xPresRow.Item(22) & "/" & xPresRow.Item(2))
+                    xRemoved.Add(xPresRow.Item(22) & "/" & xPresRow.Item(2) & "|" & xPresRow.Item(0))
                     y1 = y1 + 1
                     ' The stored row is absent from the file, so the file row is tried again
                     ' against the next stored row.
                     row = row - 1
                 End If
             Catch ex As System.IndexOutOfRangeException
-                Dim xInMem As String = xPresRow.Item(4)
-                Dim xIn1 As String = xPresRow1.Item(22)
-                Dim xIn2 As String = xPresRow1.Item(2)
-                Dim xInDev As String = xPresRow.Item(5)
-                If xPresRow.Item(4) = xPresRow1.Item(22) And xPresRow.Item(5) <> xPresRow1.Item(2) Then
-                    xWait.Add(xPresRow.Item(4) & "/" & xPresRow.Item(5))
-                    xOld.Add(xPresRow.Item(4) & "|" & xPresRow.Item(5) & "|" & xPresRow.Item(6) & "|" & xPresRow.Item(7) &
-                             "|" & xPresRow.Item(8) & "|" & xPresRow.Item(9) & "|" & xPresRow.Item(10) & "|" & xPresRow.Item(11) &
-                             "|" & xPresRow.Item(12) & "|" & xPresRow.Item(13) & "|" & xPresRow.Item(14) & "|" & xPresRow.Item(15) &
-                             "|" & xPresRow.Item(16) & "|" & xPresRow.Item(17) & "|" & xPresRow.Item(18) & "|" & xPresRow.Item(19) &
-                             "|" & xPresRow.Item(20) & "|" & xPresRow.Item(21) & "|" & xPresRow.Item(22) & "|" & xPresRow.Item(23) &
-                             "|" & xPresRow.Item(24))
-                    Console.WriteLine("Added - " & row.ToString & " - " & xPresRow.Item(4) & "/" & xPresRow.Item(5))
+                If xDevRow.Item(4) = xPresRow.Item(22) And xDevRow.Item(5) <> xPresRow.Item(2) Then
+                    xWait.Add(xDevRow.Item(4) & "/" & xDevRow.Item(5))
+                    xAdded.Add(xDevRow.Item(4) & "|" & xDevRow.Item(5) & "|" & xDevRow.Item(6) & "|" & xDevRow.Item(7) &
+                             "|" & xDevRow.Item(8) & "|" & xDevRow.Item(9) & "|" & xDevRow.Item(10) & "|" & xDevRow.Item(11) &
+                             "|" & xDevRow.Item(12) & "|" & xDevRow.Item(13) & "|" & xDevRow.Item(14) & "|" & xDevRow.Item(15) &
+                             "|" & xDevRow.Item(16) & "|" & xDevRow.Item(17) & "|" & xDevRow.Item(18) & "|" & xDevRow.Item(19) &
+                             "|" & xDevRow.Item(20) & "|" & xDevRow.Item(21) & "|" & xDevRow.Item(22) & "|" & xDevRow.Item(23) &
+                             "|" & xDevRow.Item(24))
+                    Console.WriteLine("Added - " & row.ToString & " - " & xDevRow.Item(4) & "/" & xDevRow.Item(5))
                 End If
                 Exit For
             End Try
@@ -1146,8 +1142,8 @@ Public Class MemberImport
 
         '// If dependant has left and then come back then restore the dependant.
         row = 0
-        For row = 0 To xNew.Count - 1
-            Dim xtest As String = xNew(row).ToString
+        For row = 0 To xRestored.Count - 1
+            Dim xtest As String = xRestored(row).ToString
             Dim xtestArray() As String = xtest.Split("|")
             Dim xMem As String = xtestArray(0).ToString
             Dim xMemArray() As String = xMem.Split("/")
@@ -1167,7 +1163,7 @@ Public Class MemberImport
                 xRowPoint.Item("tLogUser") = My.User.Name
             End If
         Next
-        xDic.Add("DependantsRestored|" & xNew.Count)
+        xDic.Add("DependantsRestored|" & xRestored.Count)
 
         '// Now do the addtions on CurReplace.
         row = 0
@@ -1176,9 +1172,9 @@ Public Class MemberImport
         ' Filled again under a second name only to hold the new rows. daInsert, built from the
         ' same query, posts them.
         daRaw.Fill(ds, "RawDependants1")
-        For row = 0 To xOld.Count - 1
+        For row = 0 To xAdded.Count - 1
 
-            Dim xtest As String = xOld(row).ToString
+            Dim xtest As String = xAdded(row).ToString
             ' These fields were stored from file columns 4 to 24, so xtestArray(n) holds file
             ' column n + 4. Field 0 is the member number, 1 the dependant number, 12 the dependant
             ' type and 20 the scheme id passed to FindMemberID.
@@ -1247,7 +1243,7 @@ Public Class MemberImport
 
         Dim xStore As New ArrayList
         If xDevView.Count <> xPresView.Count And xPresView.Count > 0 Then
-            Dim xWarnMessage = MsgBox("Member Dependant rows are not in balance - Quiting" & xDevView.Count & " vs " & xPresView.Count)
+            MsgBox("Member Dependant rows are not in balance - Quiting" & xDevView.Count & " vs " & xPresView.Count)
         Else
             For row = 0 To xDevView.Count - 1
 
@@ -1266,50 +1262,46 @@ Public Class MemberImport
                 ' years up to the current one become 20yy. For example, if the current year ends
                 ' in 24, "87" gives 1987 and "12" gives 2012. The text comparison orders two-digit
                 ' strings like numbers.
-                Dim xCenturyOld As String = xDevRow.Item(11).ToString.Substring(7, 2)
+                Dim xYearOld As String = xDevRow.Item(11).ToString.Substring(7, 2)
                 Dim xShortYear As String = Year(Date.Now).ToString.Substring(2, 2)
-                Dim xCenturyNew As String = "1800"
-                If xCenturyOld <= "99" And xCenturyOld > xShortYear Then
-                    xCenturyNew = "19" & xCenturyOld
-                ElseIf xCenturyOld = "00" Then
-                    xCenturyNew = "20" & xCenturyOld
-                ElseIf xCenturyOld > "00" And xCenturyOld <= xShortYear Then
-                    xCenturyNew = "20" & xCenturyOld
+                Dim xYearNew As String = "1800"
+                If xYearOld <= "99" And xYearOld > xShortYear Then
+                    xYearNew = "19" & xYearOld
+                ElseIf xYearOld = "00" Then
+                    xYearNew = "20" & xYearOld
+                ElseIf xYearOld > "00" And xYearOld <= xShortYear Then
+                    xYearNew = "20" & xYearOld
                 End If
-                Dim xNew As String = xOldDOB.Remove(7, 2)
-                xNew = xNew & xCenturyNew
+                Dim xNewDOB As String = xOldDOB.Remove(7, 2)
+                xNewDOB = xNewDOB & xYearNew
                 ' A date still not in the past is pushed back to 19 plus the last two digits of
                 ' its year.
-                If xNew >= Date.Now Then
-                    If xNew > DateAdd(DateInterval.Year, 6, Date.Now) Then
+                If xNewDOB >= Date.Now Then
+                    If xNewDOB > DateAdd(DateInterval.Year, 6, Date.Now) Then
                         MsgBox("OutToppie")
                     End If
-                    Dim xMonthNew As String = xNew.Substring(9, 2)
-                    xNew = xNew.Remove(7, 4)
-                    xNew = xNew & "19" & xMonthNew
+                    Dim xShortYearNew As String = xNewDOB.Substring(9, 2)
+                    xNewDOB = xNewDOB.Remove(7, 4)
+                    xNewDOB = xNewDOB & "19" & xShortYearNew
                 End If
 
 
                 ' Any non-zero day difference from the stored birth date counts as a change.
-                Dim xDiff As Integer = DateDiff(DateInterval.Day, CDate(xPresRow.Item(7)), CDate(xNew))
-                Dim xInitials As String = Trim(xDevRow.Item(8).ToString.ToUpper & " " & xDevRow.Item(9).ToString.ToUpper)
-                If xInitials.Length > 32 Then
-                    xInitials = Trim(xDevRow.Item(8).ToString.ToUpper)
+                Dim xDiff As Integer = DateDiff(DateInterval.Day, CDate(xPresRow.Item(7)), CDate(xNewDOB))
+                Dim xNames As String = Trim(xDevRow.Item(8).ToString.ToUpper & " " & xDevRow.Item(9).ToString.ToUpper)
+                If xNames.Length > 32 Then
+                    xNames = Trim(xDevRow.Item(8).ToString.ToUpper)
                 End If
                 If xPresRow.Item(4).ToString.ToUpper = xDevRow.Item(10).ToString.ToUpper And _
-                (Trim(xPresRow.Item(5).ToString.ToUpper) = xInitials And Trim(xPresRow.Item(6).ToString.ToUpper) = xDevRow.Item(12).ToString.ToUpper) And xPresRow.Item(18) = xDevRow.Item(13) _
+                (Trim(xPresRow.Item(5).ToString.ToUpper) = xNames And Trim(xPresRow.Item(6).ToString.ToUpper) = xDevRow.Item(12).ToString.ToUpper) And xPresRow.Item(18) = xDevRow.Item(13) _
                   And xDiff = 0 Then
                 Else
-                    Dim xUserMonth As String = xDevRow.Item(11).ToString.Substring(7, 2)
-                    If xUserMonth.Length = 1 Then
-                        xUserMonth = "0" & xUserMonth
-                    End If
                     If xDiff > -365 Then
-                        xStore.Add(StrConv(xDevRow.Item(10), VbStrConv.ProperCase).ToString & "|" & StrConv(xInitials, VbStrConv.ProperCase).ToString & "|" & xDevRow.Item(12) & "|" & xDevRow.Item(13) & _
-                                        "|" & xPresRow.Item(0) & "|" & xNew & "|" & xDevRow.Item(16))
+                        xStore.Add(StrConv(xDevRow.Item(10), VbStrConv.ProperCase).ToString & "|" & StrConv(xNames, VbStrConv.ProperCase).ToString & "|" & xDevRow.Item(12) & "|" & xDevRow.Item(13) & _
+                                        "|" & xPresRow.Item(0) & "|" & xNewDOB & "|" & xDevRow.Item(16))
                     Else
-                        xStore.Add(StrConv(xDevRow.Item(10), VbStrConv.ProperCase).ToString & "|" & StrConv(xInitials, VbStrConv.ProperCase).ToString & "|" & xDevRow.Item(12) & "|" & xDevRow.Item(13) & _
-                                       "|" & xPresRow.Item(0) & "|" & xNew & "|" & xDevRow.Item(16))
+                        xStore.Add(StrConv(xDevRow.Item(10), VbStrConv.ProperCase).ToString & "|" & StrConv(xNames, VbStrConv.ProperCase).ToString & "|" & xDevRow.Item(12) & "|" & xDevRow.Item(13) & _
+                                       "|" & xPresRow.Item(0) & "|" & xNewDOB & "|" & xDevRow.Item(16))
                     End If
                 End If
             Next
@@ -1328,11 +1320,9 @@ Public Class MemberImport
         For row = 0 To xStore.Count - 1
             Dim xtype As String = xStore(row).ToString
             Dim xtypeArray() As String = xtype.Split("|")
-            Dim xtest As String = xStore(row).ToString
-            Dim xtestArray() As String = xtest.Split("|")
             ' Field 4 is the stored row id, used to find the row in RawDependants.
-            xFind = "id = " & xtestArray(4)
-            Dim xRowPoint As DataRow = ds.Tables("RawDependants").Rows.Find(xtestArray(4))
+            xFind = "id = " & xtypeArray(4)
+            Dim xRowPoint As DataRow = ds.Tables("RawDependants").Rows.Find(xtypeArray(4))
             xRowPoint.Item("tSurname") = StrConv(xtypeArray(0), VbStrConv.ProperCase)
             xRowPoint.Item("tNames") = Trim(StrConv(xtypeArray(1), VbStrConv.ProperCase))
             xRowPoint.Item("tInitials") = xtypeArray(2)
