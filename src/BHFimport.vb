@@ -124,8 +124,8 @@ Public Class BHFimport
     Public Shared Sub GetLogonDetails(ByVal xFTPType As String)
         Try
             Dim strSQL As String
-            Dim daHCTCPCodeCodes As SqlDataAdapter
-            Dim cnHCTCP As SqlConnection
+            Dim daLogon As SqlDataAdapter
+            Dim cnLogon As SqlConnection
             Dim xConDBIToothEDI As String = "DATABASESERVER"
             Dim xConstr As String = My.Settings.IToothEDI
             If My.Computer.Name.ToString = "TELDERIXSERVER" Then
@@ -138,13 +138,12 @@ Public Class BHFimport
             End If
             strSQL = "Select * from tblFTPDEtails where Type = @Type AND System = @System"
 
-            Dim sda As String = strSQL
-            cnHCTCP = New SqlConnection(xConstr)
-            daHCTCPCodeCodes = New SqlDataAdapter(sda, cnHCTCP)
-            daHCTCPCodeCodes.SelectCommand.Parameters.AddWithValue("@Type", If(xFTPType, String.Empty))
-            daHCTCPCodeCodes.SelectCommand.Parameters.AddWithValue("@System", xConDBIToothEDI)
+            cnLogon = New SqlConnection(xConstr)
+            daLogon = New SqlDataAdapter(strSQL, cnLogon)
+            daLogon.SelectCommand.Parameters.AddWithValue("@Type", If(xFTPType, String.Empty))
+            daLogon.SelectCommand.Parameters.AddWithValue("@System", xConDBIToothEDI)
             dsLogon.Tables.Clear()
-            daHCTCPCodeCodes.Fill(dsLogon, "FTPDetails")
+            daLogon.Fill(dsLogon, "FTPDetails")
 
         Catch x As Exception
             MsgBox("Error in getting the logon details for " & xConEDI.ConnectionString & vbCrLf & vbCrLf & x.Message.ToString)

@@ -13,7 +13,7 @@ Public Class TariffCalcs
         'Tariff Code
         'Dicipline - FK
         Dim dTariffAmt As Decimal
-        Dim xErr As String = String.Empty
+        Dim xCharge As String = String.Empty
         Dim xTariffCode As String
         Dim xUnitsFound, xToothFound As String
         Dim dCalcAmt As Decimal
@@ -55,7 +55,7 @@ Public Class TariffCalcs
                     Else
                         xUnitsFound = dr2("fUnits")
                         xToothFound = dr2("fTooth")
-                        xErr = dr2("fCharge")
+                        xCharge = dr2("fCharge")
                         dTariffAmt = dr2("nTariffNHRPLAmt")
                         xTariffCode = dr2("tTariffCode")
                     End If
@@ -86,7 +86,7 @@ Public Class TariffCalcs
                             Else
                                 xUnitsFound = dr3("fUnits")
                                 xToothFound = dr3("fTooth")
-                                xErr = dr3("fCharge")
+                                xCharge = dr3("fCharge")
                                 dTariffAmt = dr3("nTariffNHRPLAmt")
                                 xTariffCode = dr3("tTariffCode")
                             End If
@@ -109,7 +109,7 @@ Public Class TariffCalcs
                 'Rules of the 8 tariff calcs working in units and/or per tooth basis
 
 
-                If xErr = "T" Then
+                If xCharge = "T" Then
                     'If only 1 unit required then no need to do the more complicated approach
                     If xUnits = 1 Then
                         dCalcAmt = dTariffAmt

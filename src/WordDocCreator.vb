@@ -14,8 +14,8 @@ Public Class WordDocCreator
             xcmd = New SqlCommand(xstr, xCon)
             xcmd.Parameters.AddWithValue("@BatchNo", If(xBatchNo, String.Empty))
 
-            Dim xUpdateDB As New SqlDataAdapter(xcmd)
-            xUpdateDB.Fill(dbDataSet, "Batches")
+            Dim xAdapter As New SqlDataAdapter(xcmd)
+            xAdapter.Fill(dbDataSet, "Batches")
 
             If dbDataSet.Tables("Batches").Rows.Count > 0 Then
                 Return dbDataSet.Tables("Batches").Rows(0)(0)
