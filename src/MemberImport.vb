@@ -115,7 +115,7 @@ Public Class MemberImport
         Dim xFindRecord As String
         If ds.Tables.Count = 0 Then Exit Sub
         Dim xRowCount As Integer = ds.Tables("Agreement").Rows.Count
-        Dim xMemID As Object
+        Dim xFields As Object
         Dim xMemberID As Integer
         Dim xDeID As Integer
         Dim xMemNo As String
@@ -139,12 +139,12 @@ Public Class MemberImport
             If Not String.IsNullOrEmpty(xFindRecord) Then
                 ' bdQuickFind returns '|'-separated fields. Field 1 is taken here as the member
                 ' scheme id, and field 2 of the second lookup as the dependant id.
-                xMemID = xFindRecord.Split("|")
-                xMemberID = CInt(xMemID(1))
+                xFields = xFindRecord.Split("|")
+                xMemberID = CInt(xFields(1))
                 xFindRecord = bdQuickFind(xConClaims.ConnectionString, "tMemNumber", xMemNo, "lstMemberDependant", "nDepID", xDepNo, "MemberDetailsID", Nothing)
                 If Not String.IsNullOrEmpty(xFindRecord) Then
-                    xMemID = xFindRecord.Split("|")
-                    xDeID = CInt(xMemID(2))
+                    xFields = xFindRecord.Split("|")
+                    xDeID = CInt(xFields(2))
                     xPracid = bdQuickFind(xConClaims.ConnectionString, "nPracNo", xPractice, "tblMHCP", "", "", "id", Nothing)
                 End If
             Else
@@ -189,8 +189,8 @@ Public Class MemberImport
                 ' Rows.Find matches the agreement's Agreement_ID against the primary key of
                 ' Tariff-Details. When no row has that key it returns Nothing, and the next line
                 ' throws.
-                Dim xTariffTable = ds.Tables("Tariff-Details").Rows.Find(xTariffID)
-                xTariffID = xTariffTable("Tariff-Details_ID")
+                Dim xTariffDetails = ds.Tables("Tariff-Details").Rows.Find(xTariffID)
+                xTariffID = xTariffDetails("Tariff-Details_ID")
                 Dim xTDate As DateTime = DateAndTime.Now
                 ' Dates go in as month-first literals, so the database session must read dates as
                 ' month/day/year.
@@ -200,7 +200,6 @@ Public Class MemberImport
                 Dim xTariffRow As DataRow
                 Dim dsTop As DataSet = ds.Clone
                 xRows = ds.Tables("Tariff-Detail").Select(xFind)
-                Dim xTTable = dsTop.Tables("Tariff-Detail")
                 For Each xTariffRow In xRows
                     dsTop.Tables("Tariff-Detail").ImportRow(xTariffRow)
                 Next
@@ -289,15 +288,15 @@ Public Class MemberImport
             If dsLogon.Tables("FTPDetails").Rows(0).Item("Email") = True Then
                 Try
                     TestEmailVariable.xBody = "No member files found for importing" & vbCrLf & vbCrLf
-                    Dim xMailServer As New ArrayList
-                    Dim xConnect As String = "ServerMail"
+                    Dim xmailParams As New ArrayList
+                    Dim xGetMailSender As String = "ServerMail"
                     ' On two particular host names the mail settings are read under another key.
                     If My.Computer.Name.ToUpper = "TELDERIXSERVER" Or My.Computer.Name.ToUpper = "DALDANIA-VAIO" Then
-                        xConnect = "HBDTelkom"
+                        xGetMailSender = "HBDTelkom"
                     End If
-                    xMailServer = Mailer.GetMailParameters(xConnect, xConEDI.ConnectionString)
+                    xmailParams = Mailer.GetMailParameters(xGetMailSender, xConEDI.ConnectionString)
                     TestEmailVariable.xBody = TestEmailVariable.xBody & vbCrLf & "Regards" & vbCrLf & "Fenritro EDI Team"
-                    Mailer.SendAuthMail(xMailServer(0), xMailServer(2), xMailServer(3), dsLogon.Tables("FTPDetails").Rows(0).Item("emailTo").ToString, dsLogon.Tables("FTPDetails").Rows(0).Item("emailFrom").ToString,
+                    Mailer.SendAuthMail(xmailParams(0), xmailParams(2), xmailParams(3), dsLogon.Tables("FTPDetails").Rows(0).Item("emailTo").ToString, dsLogon.Tables("FTPDetails").Rows(0).Item("emailFrom").ToString,
                     dsLogon.Tables("FTPDetails").Rows(0).Item("emailCC").ToString, "edi@claims.example", "Member Import Report", "")
                 Catch ex As Exception
                     MsgBox("Update done but error in sending the confirmation member mail due to " & vbNewLine & ex.Message)
@@ -324,17 +323,17 @@ Public Class MemberImport
     Shared Sub GetLogonDetails(ByVal xFTPType As String)
 
         Try
-            Dim xConString As String = "DATABASESERVER"
+            Dim xSystem As String = "DATABASESERVER"
             Dim da As SqlDataAdapter
             Dim xConnect As String = My.Settings.IToothEDI
             ' This match is case-sensitive, unlike the upper-cased host checks in the mail code.
             If My.Computer.Name.ToString = "TELDERIXSERVER" Then
-                xConString = "TelderixServer"
+                xSystem = "TelderixServer"
                 xConnect = xConnect.Replace("DATABASESERVER", "TelderixServer")
             End If
 
             If My.Computer.Name.ToString = "Daldania-Vaio" Then
-                xConString = "Daldania-Vaio"
+                xSystem = "Daldania-Vaio"
                 xConnect = xConnect.Replace("DATABASESERVER", "TelderixServer")
             End If
 
@@ -343,7 +342,7 @@ Public Class MemberImport
             Dim con As SqlConnection = New SqlConnection(xConnect)
             da = New SqlDataAdapter(xSelect, con)
             da.SelectCommand.Parameters.AddWithValue("@Type", If(xFTPType, String.Empty))
-            da.SelectCommand.Parameters.AddWithValue("@System", xConString)
+            da.SelectCommand.Parameters.AddWithValue("@System", xSystem)
 
             dsLogon.Tables.Clear()
             da.Fill(dsLogon, "FTPDetails")
@@ -545,14 +544,14 @@ Public Class MemberImport
                     If xStrings(0).ToString = "FileName" Then TestEmailVariable.xBody = TestEmailVariable.xBody & vbNewLine
                     TestEmailVariable.xBody = TestEmailVariable.xBody & xStrings(0).ToString & " " & xStrings(1).ToString & vbNewLine
                 Next
-                Dim xMailServer As New ArrayList
-                Dim xConnect As String = "ServerMail"
+                Dim xmailParams As New ArrayList
+                Dim xGetMailSender As String = "ServerMail"
                 If My.Computer.Name.ToUpper = "TELDERIXSERVER" Or My.Computer.Name.ToUpper = "DALDANIA-VAIO" Then
-                    xConnect = "HBDTelkom"
+                    xGetMailSender = "HBDTelkom"
                 End If
-                xMailServer = Mailer.GetMailParameters(xConnect, xConEDI.ConnectionString)
+                xmailParams = Mailer.GetMailParameters(xGetMailSender, xConEDI.ConnectionString)
                 TestEmailVariable.xBody = TestEmailVariable.xBody & vbCrLf & "Regards" & vbCrLf & "Fenritro EDI Team"
-                Mailer.SendAuthMail(xMailServer(0), xMailServer(2), xMailServer(3), dsLogon.Tables("FTPDetails").Rows(0).Item("emailTo").ToString, dsLogon.Tables("FTPDetails").Rows(0).Item("emailFrom").ToString, dsLogon.Tables("FTPDetails").Rows(0).Item("emailCC").ToString, "edi@claims.example", "Member Import Report", "")
+                Mailer.SendAuthMail(xmailParams(0), xmailParams(2), xmailParams(3), dsLogon.Tables("FTPDetails").Rows(0).Item("emailTo").ToString, dsLogon.Tables("FTPDetails").Rows(0).Item("emailFrom").ToString, dsLogon.Tables("FTPDetails").Rows(0).Item("emailCC").ToString, "edi@claims.example", "Member Import Report", "")
             Catch ex As Exception
                 MsgBox("Update done but error in sending the confirmation member mail due to " & vbNewLine & ex.Message)
             End Try
@@ -715,18 +714,18 @@ Public Class MemberImport
         Dim xArray As String() = xFile.Split("\")
         Dim ds As New DataSet
         Dim xMain As String = "Select * from tmpMemberList"
-        Dim xex As New SqlDataAdapter(xMain, xConClaims)
-        xex.Fill(ds, "tmpImport")
+        Dim daImp As New SqlDataAdapter(xMain, xConClaims)
+        daImp.Fill(ds, "tmpImport")
 
         Dim row As Integer
         Dim xCount = ds.Tables("tmpImport").Rows.Count
 
         Dim xAdd As String = "Select * FROM tblMemScheme Where tFund = @Fund and tblMemScheme.tStatus = 'Cur'  and tMemNumber <> '8'"
-        Dim y As New SqlDataAdapter(xAdd, xConClaims)
-        y.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
-        y.Fill(ds, "CurrentMembers")
-        Dim f As New SqlDataAdapter("Select * from tblMemDetails", xConClaims)
-        f.Fill(ds, "CurrentBeneficieries")
+        Dim daMembers As New SqlDataAdapter(xAdd, xConClaims)
+        daMembers.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
+        daMembers.Fill(ds, "CurrentMembers")
+        Dim daBen As New SqlDataAdapter("Select * from tblMemDetails", xConClaims)
+        daBen.Fill(ds, "CurrentBeneficieries")
         Dim xDevView As New DataView(ds.Tables("tmpImport"), "[Dependant Type] = 'H'", "[FundNumber],[Membership Number] Desc", DataViewRowState.CurrentRows)
         Dim xPresView As New DataView(ds.Tables("CurrentMembers"), "", " FK_SchemeID, [tMemNumber] Desc", DataViewRowState.CurrentRows)
 
@@ -837,11 +836,11 @@ Public Class MemberImport
         xPresView.AddNew()
 
         Try
-            Dim xCd1 As New SqlCommandBuilder(y)
-            y.Update(ds, "CurrentMembers")
+            Dim xCd1 As New SqlCommandBuilder(daMembers)
+            daMembers.Update(ds, "CurrentMembers")
 
-            Dim xCd As New SqlCommandBuilder(f)
-            f.Update(ds, "CurrentBeneficieries")
+            Dim xCd As New SqlCommandBuilder(daBen)
+            daBen.Update(ds, "CurrentBeneficieries")
 
         Catch ex As Exception
             ' The abort is reported in the mail, as for the second update below.
@@ -858,8 +857,8 @@ Public Class MemberImport
         ' Reloads only this fund's "Add" rows to pick up the ids generated by the insert above.
         ' @Fund is still bound to the adapter.
         xAdd = "Select * FROM tblMemScheme Where tFund = @Fund and tblMemScheme.tStatus = 'Add'"
-        y.SelectCommand.CommandText = xAdd
-        y.Fill(ds, "CurrentMembers")
+        daMembers.SelectCommand.CommandText = xAdd
+        daMembers.Fill(ds, "CurrentMembers")
 
         Dim xPresView1 As New DataView(ds.Tables("CurrentMembers"), "", "", DataViewRowState.CurrentRows)
         Dim xPresView2 As New DataView(ds.Tables("CurrentBeneficieries"), "", "", DataViewRowState.CurrentRows)
@@ -928,8 +927,8 @@ Public Class MemberImport
 
         ''// Finally post the updates
         Try
-            y.Update(ds, "CurrentMembers")
-            f.Update(ds, "CurrentBeneficieries")
+            daMembers.Update(ds, "CurrentMembers")
+            daBen.Update(ds, "CurrentBeneficieries")
             xDic.Add("MainMembersAdded|" & xAdded.Count)
             If Auto Then Console.WriteLine("Main Members Added = " & xAdded.Count)
         Catch ex As Exception
@@ -951,14 +950,14 @@ Public Class MemberImport
         Dim ds As New DataSet
         Dim xMain As String = "Select * from tmpMemberList"
         Dim row As Integer
-        Dim xex As New SqlDataAdapter(xMain, xConClaims)
-        xex.Fill(ds, "tmpImport")
+        Dim daImp As New SqlDataAdapter(xMain, xConClaims)
+        daImp.Fill(ds, "tmpImport")
         Dim xCount = ds.Tables("tmpImport").Rows.Count
 
         Dim xAdd As String = "Select * FROM tblMemScheme Where tFund = @Fund and tblMemScheme.tStatus = 'Cur'"
-        Dim y As New SqlDataAdapter(xAdd, xConClaims)
-        y.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
-        y.Fill(ds, "CurrentMembers")
+        Dim daMembers As New SqlDataAdapter(xAdd, xConClaims)
+        daMembers.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
+        daMembers.Fill(ds, "CurrentMembers")
         Dim xCountCur = ds.Tables("currentmembers").Rows.Count
 
         Dim xDevView As New DataView(ds.Tables("tmpImport"), "[Dependant Type] = 'H' AND Len([Fund Number]) > 0", "[FundNumber],[Membership Number] Desc", DataViewRowState.CurrentRows)
@@ -998,9 +997,9 @@ Public Class MemberImport
             End If
         Next
 
-        Dim xCD As New SqlCommandBuilder(y)
+        Dim xCD As New SqlCommandBuilder(daMembers)
         ' No Catch here, so an update failure propagates out of NewAddMember.
-        y.Update(ds, "CurrentMembers")
+        daMembers.Update(ds, "CurrentMembers")
 
         If Auto Then
             Console.WriteLine("Main Members Changed " & x)
@@ -1019,15 +1018,15 @@ Public Class MemberImport
         Dim ds As New DataSet
         Dim xMain As String = "Select * from tmpMemberList where IsNumeric([Membership Number])=1 and Status = 'Current'"
         Dim row As Integer
-        Dim xex As New SqlDataAdapter(xMain, xConClaims)
-        xex.Fill(ds, "tmpImport")
+        Dim daImp As New SqlDataAdapter(xMain, xConClaims)
+        daImp.Fill(ds, "tmpImport")
         Dim xCount = ds.Tables("tmpImport").Rows.Count
         Dim xMemScheme As String
         xMemScheme = "SELECt dbo.tblMemDetails.*, dbo.tblMemScheme.tFund,  Convert(varchar,dbo.tblMemScheme.tMemNumber) as MemberNo,Convert(Varchar,nDepid) As DepNo " & _
             " FROM dbo.tblMemDetails INNER JOIN dbo.tblMemScheme ON dbo.tblMemDetails.FK_MemberID = dbo.tblMemScheme.id Where tFund = @Fund"
-        Dim y As New SqlDataAdapter(xMemScheme, xConClaims)
-        y.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
-        y.Fill(ds, "CurrentMembers")
+        Dim daMembers As New SqlDataAdapter(xMemScheme, xConClaims)
+        daMembers.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
+        daMembers.Fill(ds, "CurrentMembers")
         Dim xDevView As New DataView(ds.Tables("tmpImport"), "Status = 'CURRENT' AND Len([Fund Number]) > 0", "[Membership Number] Desc, [Dependant Number]", DataViewRowState.CurrentRows)
         Dim xPresView As New DataView(ds.Tables("CurrentMembers"), "tSchemeStatus = 'Active' and MemberNo <> '8'", "MemberNo Desc, DepNo", DataViewRowState.CurrentRows)
 
@@ -1102,11 +1101,11 @@ Public Class MemberImport
         If xExit > 0 Then
             Dim xPercent As Double = xExit / xDevView.Count
             ' More than 1% removals asks for confirmation. For example, 20 removals against 1,500
-            ' file rows (1.33%) prompts, while 15 (exactly 1%) does not. Cancel (2) stops the
+            ' file rows (1.33%) prompts, while 15 (exactly 1%) does not. Cancel stops the
             ' remaining steps.
             If xPercent > 0.01 Then
                 Dim xAnswer = MsgBox("Oooop the update program is trying to delete " & xExit & " records. Verify that this is correct", MsgBoxStyle.OkCancel)
-                If xAnswer = 2 Then
+                If xAnswer = MsgBoxResult.Cancel Then
                     xMemberLoadContinue = False
                     Exit Sub
                 End If
@@ -1227,15 +1226,15 @@ Public Class MemberImport
         Dim ds As New DataSet
         Dim xMain As String = "Select * from tmpMemberList where IsNumeric([Membership Number])=1 and Status = 'Current'"
         Dim row As Integer
-        Dim xex As New SqlDataAdapter(xMain, xConClaims)
-        xex.Fill(ds, "tmpImport")
+        Dim daImp As New SqlDataAdapter(xMain, xConClaims)
+        daImp.Fill(ds, "tmpImport")
         Dim xCount = ds.Tables("tmpImport").Rows.Count
         Dim xMemScheme As String
         xMemScheme = "SELECt dbo.tblMemDetails.*, dbo.tblMemScheme.tFund,  Convert(varchar,dbo.tblMemScheme.tMemNumber) as MemberNo, Convert(varchar, nDepID) as DepNo" & _
             " FROM dbo.tblMemDetails INNER JOIN dbo.tblMemScheme ON dbo.tblMemDetails.FK_MemberID = dbo.tblMemScheme.id Where tFund = @Fund"
-        Dim yz As New SqlDataAdapter(xMemScheme, xConClaims)
-        yz.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
-        yz.Fill(ds, "CurrentMembers")
+        Dim daMembers As New SqlDataAdapter(xMemScheme, xConClaims)
+        daMembers.SelectCommand.Parameters.AddWithValue("@Fund", If(xFund, String.Empty))
+        daMembers.Fill(ds, "CurrentMembers")
         Dim xDevView As New DataView(ds.Tables("tmpImport"), "Status = 'CURRENT' AND Len([Fund Number]) > 0", "[Membership Number] Desc, [Dependant Number]", DataViewRowState.CurrentRows)
         Dim xPresView As New DataView(ds.Tables("CurrentMembers"), "tSchemeStatus = 'Active' and MemberNo <> '8'", "MemberNo Desc, DepNo", DataViewRowState.CurrentRows)
 
@@ -1308,8 +1307,8 @@ Public Class MemberImport
         End If
         Dim xSelectXec As String
         xSelectXec = "Select * from tblMemDetails"
-        Dim da3 As New SqlDataAdapter(xSelectXec, xConClaims)
-        da3.Fill(ds, "RawDependants")
+        Dim daRaw As New SqlDataAdapter(xSelectXec, xConClaims)
+        daRaw.Fill(ds, "RawDependants")
 
 
         Dim pk(1) As DataColumn
@@ -1337,8 +1336,8 @@ Public Class MemberImport
             xRowPoint.Item("tLogUser") = My.User.Name
         Next
         Try
-            Dim xCB1 As New SqlCommandBuilder(da3)
-            da3.Update(ds, "RawDependants")
+            Dim xCB1 As New SqlCommandBuilder(daRaw)
+            daRaw.Update(ds, "RawDependants")
         Catch ex As Exception
             ' The abort is reported in the mail in place of the count of changes.
             xDic.Add("Program Aborted|" & 5)
